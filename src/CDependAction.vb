@@ -71,7 +71,7 @@ Public Class CDependAction
     End Sub
 
     Private Function Resolve(ByVal aParamClass As CParameterClass) As Boolean
-        If (aParamClass Is CNullDepend.Exemplar OrElse _
+        If (aParamClass Is Nothing OrElse aParamClass Is CNullDepend.Exemplar OrElse _
             aParamClass Is CInvalidDepend.Exemplar) Then Return False
 
         Dim depend As CProcessDepend = aParamClass.EditDepend
@@ -125,6 +125,10 @@ Public Class CDependAction
         If (m_bIsEmpty) Then Return True
         If (m_FuncDepend Is Nothing) Then Return False
         Return m_FuncDepend.IsExecutable(aReturnTypes)
+    End Function
+
+    Public Function IsExecutable(ByVal aReturnType As TypeCode) As Boolean
+        Return IsExecutable(New TypeCode() {aReturnType})
     End Function
 
     ''' <summary>

@@ -1,7 +1,7 @@
 Option Explicit On 
 
-Imports LANTAVIA.Libraries.Core
-Imports LANTAVIA.Libraries.EventLog
+Imports ICS.Libraries.Core
+Imports ICS.Libraries.EventLog
 
 ''' <summary>
 ''' Lists the language table files of one dictionary. Table ids join file name and language id.

@@ -120,7 +120,7 @@ Partial Public Class CFunctionDepend
     ''' </summary>
     Public Overrides ReadOnly Property Name() As String
         Get
-            Return String.Format("[FUNC]{0}", m_Function.ToString())
+            Return String.Format("[FUNC]{0}", m_Function.Name)
         End Get
     End Property
 

@@ -13,7 +13,7 @@ Public MustInherit Class CGroup
     '------------------------------------------------------------------------------------------------------------
     ' Dependence properties
     Private m_GlobalData As IMirrorGlobalData = Nothing
-    Private m_Dependences As CZenvitecDependRecord = Nothing
+    Private m_Dependences As CTrovisDependRecord = Nothing
     Private m_TreeProperties As CGroupProperties = Nothing
     Private m_DirProperties As CViewProperties = Nothing
 
@@ -221,7 +221,7 @@ Public MustInherit Class CGroup
             Return String.Empty
         End If
 
-        Dim lRecord As CZenvitecDependRecord = CType(m_ItemDependences(astrKey), CZenvitecDependRecord)
+        Dim lRecord As CTrovisDependRecord = CType(m_ItemDependences(astrKey), CTrovisDependRecord)
         Dim lDepend As CProcessDepend = CNullDepend.Exemplar
         If Not (lRecord Is Nothing) Then
             lDepend = lRecord.GetDepend(astrPropName)
@@ -450,7 +450,7 @@ Public MustInherit Class CGroup
     ''' </summary>
     ''' <param name="aGroupDesc">Description of group.</param>
     ''' <returns>True of success.</returns>
-    Protected Function InitLoadOrder(ByVal aGroupDesc As CZenvitecGroupDesc) As Boolean
+    Protected Function InitLoadOrder(ByVal aGroupDesc As CTrovisGroupDesc) As Boolean
         Dim lComparer As New CArrayComparer
         Dim lValidated As Boolean = True
 
@@ -782,7 +782,7 @@ Public MustInherit Class CGroup
             Return False
         End If
 
-        Dim lGroupDesc As CZenvitecGroupDesc = CType(aGroupDesc, CZenvitecGroupDesc)
+        Dim lGroupDesc As CTrovisGroupDesc = CType(aGroupDesc, CTrovisGroupDesc)
 
         m_TreeProperties = New CGroupProperties()
         m_TreeProperties.Create(lGroupDesc)
@@ -842,10 +842,10 @@ Public MustInherit Class CGroup
 
 
 #Region "CGroup init group items"
-    Public Function PrepareInit(ByVal aGroupDependTable As CZenvitecDependTable, _
-        ByVal aGrpBlockDependTable As CZenvitecDependTable, _
-        ByVal aGrpSeparatDependTable As CZenvitecDependTable, _
-        ByVal aSeparatDependTable As CZenvitecDependTable, _
+    Public Function PrepareInit(ByVal aGroupDependTable As CTrovisDependTable, _
+        ByVal aGrpBlockDependTable As CTrovisDependTable, _
+        ByVal aGrpSeparatDependTable As CTrovisDependTable, _
+        ByVal aSeparatDependTable As CTrovisDependTable, _
         ByVal aViewProperties As Hashtable) As Boolean
 
         If (aGroupDependTable Is Nothing) Then
@@ -863,13 +863,13 @@ Public MustInherit Class CGroup
             lCondition = New CSelectEqual("ID", Me.Id)
             lRecordIdx = aGroupDependTable.Find(lCondition, 0)
             If lRecordIdx <> -1 Then
-                m_Dependences = New CZenvitecDependRecord(aGroupDependTable, lRecordIdx)
+                m_Dependences = New CTrovisDependRecord(aGroupDependTable, lRecordIdx)
             End If
 
             m_ItemDependences = New Hashtable
 
             lCondition = New CSelectEqual("Parent ID", Me.Id)
-            Dim lDependBlocks As CZenvitecDependTable = aGrpBlockDependTable.Select(lCondition, String.Empty)
+            Dim lDependBlocks As CTrovisDependTable = aGrpBlockDependTable.Select(lCondition, String.Empty)
 
             Dim lItemId As String
             Dim lItem As CGroupItem
@@ -879,7 +879,7 @@ Public MustInherit Class CGroup
 
                 Dim lItemName As String = lItem.Name
                 lCondition = New CSelectEqual("Item ID", lItemName)
-                Dim lDependTable As CZenvitecDependTable = Nothing
+                Dim lDependTable As CTrovisDependTable = Nothing
                 Dim lSeparatorIdx As Integer
 
                 ' A separator takes its group-specific record from aGrpSeparatDependTable and
@@ -892,7 +892,7 @@ Public MustInherit Class CGroup
                     lCondition = New CSelectEqual("ID", lItemName)
                     Dim lSeparator As CSeparator = Me.GetSeparator(lItem)
                     lSeparatorIdx = aSeparatDependTable.Find(lCondition, 0)
-                    lSeparator.Dependences = New CZenvitecDependRecord(aSeparatDependTable, lSeparatorIdx)
+                    lSeparator.Dependences = New CTrovisDependRecord(aSeparatDependTable, lSeparatorIdx)
                 Else
                     lRecordIdx = lDependBlocks.Find(lCondition, 0)
                     lDependTable = lDependBlocks
@@ -900,7 +900,7 @@ Public MustInherit Class CGroup
 
                 ' When several records match an item key, only the first is kept.
                 If lRecordIdx <> -1 AndAlso Not m_ItemDependences.ContainsKey(lItemId) Then
-                    m_ItemDependences.Add(lItemId, New CZenvitecDependRecord(lDependTable, lRecordIdx))
+                    m_ItemDependences.Add(lItemId, New CTrovisDependRecord(lDependTable, lRecordIdx))
                 End If
 
             Next
@@ -916,7 +916,7 @@ Public MustInherit Class CGroup
                 m_DirProperties.Create()
                 aViewProperties.Add(lKey, m_DirProperties)
             End If
-
+            lSuccess = True
 
         Catch ex As Exception
             lSuccess = False

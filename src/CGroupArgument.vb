@@ -22,22 +22,22 @@ Public Class CGroupArgument
     ''' null. Returns ftArgState if either set was overridden. Otherwise it returns ftNothing and
     ''' the group is not touched.
     ''' </summary>
-    Public Overrides Function Detach() As PrivateFunctions.IFunctionNotify.ftEvent
-        Dim evResult As PrivateFunctions.IFunctionNotify.ftEvent = PrivateFunctions.IFunctionNotify.ftEvent.ftNothing
+    Public Overrides Function Detach() As IFunctionNotify.ftEvent
+        Dim evResult As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.ftNothing
         Dim dirProperties As CArgProperties = Nothing
         Dim dirTreeProperties As CArgProperties = Nothing
 
         If (Not m_DirectoryFlags.IsNull) Then
             dirProperties = m_DirectoryFlags
-            evResult = PrivateFunctions.IFunctionNotify.ftEvent.ftArgState
+            evResult = IFunctionNotify.ftEvent.ftArgState
         End If
 
         If (Not m_TreeItemFlags.IsNull) Then
             dirTreeProperties = m_TreeItemFlags
-            evResult = PrivateFunctions.IFunctionNotify.ftEvent.ftArgState
+            evResult = IFunctionNotify.ftEvent.ftArgState
         End If
 
-        If (evResult = PrivateFunctions.IFunctionNotify.ftEvent.ftArgState) Then
+        If (evResult = IFunctionNotify.ftEvent.ftArgState) Then
             m_Group.SetArgProperties(dirProperties, dirTreeProperties, True)
         End If
 

@@ -16,13 +16,13 @@ Public Class CGroupSeparatorArgument
         m_GroupItem = aGroupItem
     End Sub
 
-    Public Overrides Function Detach() As PrivateFunctions.IFunctionNotify.ftEvent
-        Dim evResult As PrivateFunctions.IFunctionNotify.ftEvent = PrivateFunctions.IFunctionNotify.ftEvent.ftNothing
+    Public Overrides Function Detach() As IFunctionNotify.ftEvent
+        Dim evResult As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.ftNothing
         Dim treeProperties As CArgProperties = Nothing
 
         If (Not m_TreeItemFlags.IsNull) Then
             treeProperties = m_TreeItemFlags
-            evResult = PrivateFunctions.IFunctionNotify.ftEvent.ftArgState
+            evResult = IFunctionNotify.ftEvent.ftArgState
         End If
 
         ' Called even without an override, passing Nothing, so the group item is updated on every

@@ -1,14 +1,14 @@
 Option Explicit On 
 
-Imports LANTAVIA.Libraries
-Imports LANTAVIA.Libraries.ProcessModel
-Imports LANTAVIA.Libraries.EventLog
+Imports ICS.Libraries
+Imports ICS.Libraries.ProcessModel
+Imports ICS.Libraries.EventLog
 
 Public MustInherit Class CParameter
     Inherits CProcessTag
     Implements IGroupItemProperties
 
-    Private m_Dependences As CZenvitecDependRecord
+    Private m_Dependences As CTrovisDependRecord
     Private m_Notify As IParameterNotify = Nothing
     Private m_ViewProperties As New CParamProperties
     Private m_ComRefParams As CProcessObjectList = Nothing
@@ -67,7 +67,7 @@ Public MustInherit Class CParameter
         End If
         Return DependAction.ExecuteBool(abCalled)
     End Function
-    Private Overloads Function IsEnabled(ByVal aTriState As LANTAVIA.Libraries.Core.CTriState, ByVal astrState As String) As Boolean
+    Private Overloads Function IsEnabled(ByVal aTriState As ICS.Libraries.Core.CTriState, ByVal astrState As String) As Boolean
         ' An explicit tri-state value wins; only when it is null does the State letter decide.
         If Not aTriState.IsNull Then Return aTriState.Equals(True)
         Return IsStateSet(astrState)
@@ -149,8 +149,8 @@ Public MustInherit Class CParameter
         End Get
     End Property
 
-    Public WriteOnly Property Dependences() As CZenvitecDependRecord
-        Set(ByVal Value As CZenvitecDependRecord)
+    Public WriteOnly Property Dependences() As CTrovisDependRecord
+        Set(ByVal Value As CTrovisDependRecord)
             m_Dependences = Value
         End Set
     End Property
@@ -268,19 +268,19 @@ Public MustInherit Class CParameter
             Return m_ViewProperties.IsLocked()
         End Get
     End Property
-    Public Overrides ReadOnly Property IsReadable() As Boolean
+    Public Overrides ReadOnly Property IsReadable() As Boolean Implements IGroupItemProperties.IsReadable
         Get
             Return IsEnabled(m_ViewProperties.Readable(), "R")
         End Get
     End Property
-    Public Overrides ReadOnly Property IsWriteable() As Boolean
+    Public Overrides ReadOnly Property IsWriteable() As Boolean Implements IGroupItemProperties.IsWriteable
         Get
             Return IsEnabled(m_ViewProperties.Writeable(), "W")
         End Get
     End Property
     Public ReadOnly Property IsModified() As Boolean
         Get
-            Dim triState As LANTAVIA.Libraries.Core.CTriState = m_ViewProperties.Modified()
+            Dim triState As ICS.Libraries.Core.CTriState = m_ViewProperties.Modified()
             If Not triState.IsNull Then Return triState.Equals(True)
             ' Without an explicit Modified flag the tag's changed state decides.
             Return State.IsChanged
@@ -295,7 +295,7 @@ Public MustInherit Class CParameter
     End Property
     Public ReadOnly Property IsInvalidModified() As Boolean
         Get
-            Dim triState As LANTAVIA.Libraries.Core.CTriState = m_ViewProperties.Invalid()
+            Dim triState As ICS.Libraries.Core.CTriState = m_ViewProperties.Invalid()
             If Not triState.IsNull Then Return triState.Equals(True)
             Return State.IsViolated
         End Get

@@ -2,7 +2,7 @@ Option Explicit On
 Option Strict On
 
 Public Class CSDCTransId
-	Inherits LANTAVIA.Libraries.ProcessModel.CProcessTransId
+	Inherits ICS.Libraries.ProcessModel.CProcessTransId
 
 	Private m_strServerKey As String = String.Empty
 
@@ -12,7 +12,7 @@ Public Class CSDCTransId
 	''' <summary>
 	''' Only the mirror id is taken over; the server key of the source starts empty.
 	''' </summary>
-	Public Sub New(ByVal aTransId As LANTAVIA.Libraries.ProcessModel.IProcessTransId)
+	Public Sub New(ByVal aTransId As ICS.Libraries.ProcessModel.IProcessTransId)
 		MyBase.new(aTransId.MirrorId)
 	End Sub
 	Protected Sub New(ByVal aTransId As CSDCTransId)
@@ -23,7 +23,7 @@ Public Class CSDCTransId
 		' The shared counter advances on every call, even when the invalid id is returned.
 		m_MaxMirrorId += 1
 		Dim apTransId As New CSDCTransId(m_MaxMirrorId)
-		If apTransId.IsValid Then
+		If apTransId.IsMirrorValid Then
 			Return apTransId
 		Else
 			Return New CSDCTransId(cInvalid.MirrorId)
@@ -46,6 +46,11 @@ Public Class CSDCTransId
 			m_strServerKey = Value
 		End Set
 	End Property
+	Private ReadOnly Property IsMirrorValid() As Boolean
+		Get
+			Return MyBase.IsValid
+		End Get
+	End Property
 	Public Overrides ReadOnly Property IsValid() As Boolean
 		Get
 			' Valid only when the base id is valid and a server key has been set.
@@ -56,7 +61,7 @@ Public Class CSDCTransId
 			End If
 		End Get
 	End Property
-	Public Overrides Function Clone() As LANTAVIA.Libraries.ProcessModel.IProcessTransId
+	Public Overrides Function Clone() As ICS.Libraries.ProcessModel.IProcessTransId
 		Return New CSDCTransId(Me)
 	End Function
 	Public Overrides Function ToString() As String

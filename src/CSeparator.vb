@@ -1,17 +1,17 @@
-Imports LANTAVIA.Libraries
+Imports ICS.Libraries
 
 Public Class CSeparator
 	Implements IGroupItemProperties
 
 	Private m_strName As String = String.Empty
-	Private m_Dependences As CZenvitecDependRecord = Nothing
+	Private m_Dependences As CTrovisDependRecord = Nothing
 	Private m_ViewProperties As New CParamProperties
 	Public Sub New(ByVal astrName As String)
 		m_ViewProperties.Create()
 		m_strName = astrName
 	End Sub
-	Public WriteOnly Property Dependences() As CZenvitecDependRecord
-		Set(ByVal Value As CZenvitecDependRecord)
+	Public WriteOnly Property Dependences() As CTrovisDependRecord
+		Set(ByVal Value As CTrovisDependRecord)
 			m_Dependences = Value
 		End Set
 	End Property
@@ -73,13 +73,13 @@ Public Class CSeparator
 		End Get
        End Property
 
-       Public ReadOnly Property IsReadable() As Boolean
+       Public ReadOnly Property IsReadable() As Boolean Implements IGroupItemProperties.IsReadable
            Get
                Return True
            End Get
        End Property
 
-       Public ReadOnly Property IsWriteable() As Boolean
+       Public ReadOnly Property IsWriteable() As Boolean Implements IGroupItemProperties.IsWriteable
            Get
                Return True
            End Get

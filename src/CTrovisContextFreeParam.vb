@@ -153,9 +153,9 @@ Public Class CMainParameterTable
         aMainParameterTable.AddRow(astrParamDesc)
         Return True
     End Function
-    Public Shared ReadOnly Property BlockKey() As LANTAVIA.Libraries.ProcessModel.CProcessKey
+    Public Shared ReadOnly Property BlockKey() As ICS.Libraries.ProcessModel.CProcessKey
         Get
-            Return New LANTAVIA.Libraries.ProcessModel.CProcessKey(MAINPARAMTABLE)
+            Return New ICS.Libraries.ProcessModel.CProcessKey(MAINPARAMTABLE)
         End Get
     End Property
 

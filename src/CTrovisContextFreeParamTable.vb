@@ -1,7 +1,7 @@
 Option Explicit On 
 
-Imports LANTAVIA.Libraries.ProcessModel
-Imports LANTAVIA.Libraries.EventLog
+Imports ICS.Libraries.ProcessModel
+Imports ICS.Libraries.EventLog
 
 ''' <summary>
 ''' Copy of a block's parameter table, stored under the block name plus ":ContextFree", with an

@@ -1,9 +1,9 @@
 Option Explicit On 
 
 Imports IXRIRIO.TurboDataSet
-Imports LANTAVIA.Libraries.Core
-Imports LANTAVIA.Libraries.EventLog
-Imports LANTAVIA.Libraries.VirtDatabase
+Imports ICS.Libraries.Core
+Imports ICS.Libraries.EventLog
+Imports ICS.Libraries.VirtDatabase
 Imports System.IO
 
 ''' <summary>
@@ -11,7 +11,7 @@ Imports System.IO
 ''' also requires exactly one matching version row.
 ''' </summary>
 Public Class CTrovisDatabase
-    Inherits LANTAVIA.Libraries.VirtDatabase.CDatabase
+    Inherits ICS.Libraries.VirtDatabase.CDatabase
     Private m_DataSet As CTurboDataSet = Nothing
     Private m_strFilename As String = String.Empty
     Private m_VersionDesc As CVersionDesc = Nothing

@@ -1,8 +1,8 @@
 Option Explicit On 
 
-Imports LANTAVIA.Libraries.Core
-Imports LANTAVIA.Libraries.VirtDatabase
-Imports LANTAVIA.Libraries.EventLog
+Imports ICS.Libraries.Core
+Imports ICS.Libraries.VirtDatabase
+Imports ICS.Libraries.EventLog
 
 ''' <summary>
 ''' Joins two language tables into one index range: the model table first, then the optional
@@ -40,7 +40,7 @@ Public Class CTrovisDictionary
     ''' back into the application table by subtracting that count.
     ''' </summary>
     Protected Overrides Function GetItem(ByVal anPos As Integer) As String
-        If anPos < 0 OrElse anPos > Count Then
+        If anPos < 0 OrElse anPos >= Count Then
             Return String.Empty
         End If
         If anPos < m_ModelLangTable.RowCount Then
@@ -51,7 +51,7 @@ Public Class CTrovisDictionary
     End Function
 
     Protected Overrides Function GetKey(ByVal anPos As Integer) As String
-        If anPos < 0 OrElse anPos > Count Then
+        If anPos < 0 OrElse anPos >= Count Then
             Return String.Empty
         End If
         If anPos < m_ModelLangTable.RowCount Then
@@ -121,7 +121,7 @@ Public Class CTrovisDictionary
 
     Public Overrides ReadOnly Property LanguageId() As String
         Get
-            If m_ModelLangTable Is Nothing OrElse m_AppLangTable Is Nothing Then
+            If m_ModelLangTable Is Nothing Then
                 Return String.Empty
             End If
             Return m_ModelLangTable.LanguageID

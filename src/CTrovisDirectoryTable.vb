@@ -1,6 +1,6 @@
 Option Explicit On 
 
-Imports LANTAVIA.Libraries.VirtDatabase
+Imports ICS.Libraries.VirtDatabase
 
 ''' <summary>
 ''' Directory table of a database. Each row carries a view, a state and pre/post read, edit and

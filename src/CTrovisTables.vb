@@ -278,10 +278,10 @@ Public Class CTrovisParameterTable
 		End If
 		Return MyBase.Open(aModelDatabase, astrNameOrType)
 	End Function
-	Public Function Open(ByVal aDatabase As CTrovisDatabase) As Boolean
+	Public Overloads Function Open(ByVal aDatabase As CTrovisDatabase) As Boolean
 		Return Me.OpenTypeOf(aDatabase, PARAMETER)
 	End Function
-	Public Function Open(ByVal aModelDatabase As CModelDatabase) As Boolean
+	Public Overloads Function Open(ByVal aModelDatabase As CModelDatabase) As Boolean
 		Return Me.OpenTypeOf(aModelDatabase, PARAMETER)
 	End Function
 	Public Overloads Function [Select](ByVal anRowList() As Integer) As CTrovisParameterTable

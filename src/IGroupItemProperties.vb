@@ -4,4 +4,6 @@
 Public Interface IGroupItemProperties
     ReadOnly Property IsVisible() As Boolean
     ReadOnly Property IsLocked() As Boolean
+    ReadOnly Property IsReadable() As Boolean
+    ReadOnly Property IsWriteable() As Boolean
 End Interface

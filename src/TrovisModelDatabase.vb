@@ -113,6 +113,7 @@ Public MustInherit Class CBlock
                     aParameter.Dependences = New CTrovisDependRecord(m_Dependences, nFound)
                 End If
             Next nParam
+            PrepareInit = True
 
         Catch exc As Exception
             PrepareInit = False
@@ -716,6 +717,7 @@ Public Class CTrovisParamData
     '-------------------------------------
     Public Sub SetDependTable(ByVal aDependTable As CTrovisDependTable)
         m_DependTable = aDependTable
+        m_nRow = -1
     End Sub
 
     '-------------------------------------

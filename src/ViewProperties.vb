@@ -18,6 +18,18 @@ Public Class CParamProperties
         vcpModified = 5         ' the modified fag
         vcpInvalid = 6          ' the invalid flag
     End Enum
+    ''' <summary>
+    ''' All parameter properties, as indices in PARAMPROPERTIES order.
+    ''' </summary>
+    Friend Enum eProperties As Integer
+        ptVisible = 0
+        ptLocked = 1
+        ptWriteable = 2
+        ptReadable = 3
+        ptNonPersistent = 4
+        ptModified = 5
+        ptInvalid = 6
+    End Enum
 
 #Region "Original Code"
     ''' <summary>

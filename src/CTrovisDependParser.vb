@@ -6,7 +6,7 @@ Imports ICS.Libraries.EventLog
 Imports ICS.Libraries.ProcessModel
 Imports ICS.Libraries.VirtDatabase
 
-Public Class CZenvitecDependParser
+Public Class CTrovisDependParser
 
 	Protected Const PARAMREF As String = "&"
 	Protected Const FUNCREF As String = "="
@@ -31,7 +31,7 @@ Public Class CZenvitecDependParser
 	Private Shared ReadOnly RANGES As String() = New String() {"Range", RANGEMIN, RANGEMAX}
 
 	Public Delegate Function CreatorDelegate( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -152,8 +152,8 @@ Public Class CZenvitecDependParser
 	}
 
 	Private m_Context As CParserContext = Nothing
-	Private m_ModelDatabase As CZenvitecModelDatabase = Nothing
-	Private m_ParamTable As CZenvitecContextFreeParamTable = Nothing
+	Private m_ModelDatabase As CTrovisModelDatabase = Nothing
+	Private m_ParamTable As CTrovisContextFreeParamTable = Nothing
 	Private m_Groups As CProcessGroupList = Nothing
 	Private m_Blocks As CProcessBlockList = Nothing
 	Private m_DevBlockName As CProcessKey = Nothing
@@ -177,12 +177,12 @@ Public Class CZenvitecDependParser
 		m_Context = New CParserContext(aEventLog)
 	End Sub
 
-	Public Sub New(ByVal aModelDatabase As CZenvitecModelDatabase, ByVal aEventLog As IEventLog)
+	Public Sub New(ByVal aModelDatabase As CTrovisModelDatabase, ByVal aEventLog As IEventLog)
 		Me.New(aEventLog)
 		m_ModelDatabase = aModelDatabase
 	End Sub
 
-	Public Sub New(ByVal aModelDatabase As CZenvitecModelDatabase, ByVal aParseProvider As IDependParseProvider, ByVal aEventLog As IEventLog)
+	Public Sub New(ByVal aModelDatabase As CTrovisModelDatabase, ByVal aParseProvider As IDependParseProvider, ByVal aEventLog As IEventLog)
 		Me.New(aEventLog)
 		m_ModelDatabase = aModelDatabase
 		m_ParseProvider = aParseProvider
@@ -217,7 +217,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateInvalid( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -227,7 +227,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateConstant( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -245,7 +245,7 @@ Public Class CZenvitecDependParser
 
 
 	Private Shared Function CreateLanguageRef( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -259,7 +259,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateTreeRef( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -271,7 +271,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateParamRef( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -281,7 +281,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateFunction( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -295,7 +295,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateVersionRef( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -305,7 +305,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateStructure( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -315,7 +315,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateCaller( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -332,7 +332,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateValueClass( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -352,7 +352,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateStringClass( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -370,7 +370,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateListClass( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -393,7 +393,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateControlClass( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -410,7 +410,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateParamProp( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -428,7 +428,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateParamValue( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -440,7 +440,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateParamClass( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -456,7 +456,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateParamListClass( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -470,7 +470,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateCommParam( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -480,7 +480,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateViewProperty( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -490,7 +490,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateParamComboBox( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -502,7 +502,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Shared Function CreateParamBitList( _
-		ByVal aParser As CZenvitecDependParser, _
+		ByVal aParser As CTrovisDependParser, _
 		ByVal astrArgs As String(), _
 		ByVal aParam As CParameter, _
 		ByVal astrProperty As String, _
@@ -573,16 +573,16 @@ Public Class CZenvitecDependParser
 		Return m_gCreateInvalid
 	End Function
 
-	Private Function OpenContextFreeParamTable(ByVal astrName As String) As CZenvitecContextFreeParamTable
+	Private Function OpenContextFreeParamTable(ByVal astrName As String) As CTrovisContextFreeParamTable
 		Dim bOpenTable As Boolean
 		' The open table is reused only when it is context-free for this block name; otherwise
 		' a new one is created and the caller stores it.
 		bOpenTable = m_ParamTable Is Nothing OrElse _
-			Not CZenvitecContextFreeParamTable.IsContextFreeOf(m_ParamTable, astrName)
+			Not CTrovisContextFreeParamTable.IsContextFreeOf(m_ParamTable, astrName)
 		If Not bOpenTable Then
 			Return m_ParamTable
 		Else
-			Return CZenvitecContextFreeParamTable.Create(m_ModelDatabase, astrName)
+			Return CTrovisContextFreeParamTable.Create(m_ModelDatabase, astrName)
 		End If
 	End Function
 
@@ -633,20 +633,20 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Private Function ParseTable( _
-		ByVal aTable As CZenvitecTable, _
+		ByVal aTable As CTrovisTable, _
 		ByVal astrColumn As String, _
 		ByVal abIsViewProperty As Boolean, _
 		ByVal abIgnoreError As Boolean _
-	) As CZenvitecDependTable
+	) As CTrovisDependTable
 		If (aTable Is Nothing) OrElse (Not aTable.IsOpen) Then Return Nothing
 		' A table is parsed only once per cache; later requests for the same table name get
 		' the cached result.
-		Dim aDependTable As CZenvitecDependTable = _
-			DirectCast(Me.m_Dependences.GetDependTable(aTable.TableName), CZenvitecDependTable)
+		Dim aDependTable As CTrovisDependTable = _
+			DirectCast(Me.m_Dependences.GetDependTable(aTable.TableName), CTrovisDependTable)
 		If aDependTable IsNot Nothing Then Return aDependTable
 		Try
 			m_Context.StartSubParse(aTable.TableName)
-			aDependTable = New CZenvitecDependTable()
+			aDependTable = New CTrovisDependTable()
 			' The table is cached before it is parsed, so a reference back to the same table
 			' while parsing finds the unfinished table instead of parsing it again.
 			Me.m_Dependences.AddDepend(aTable.TableName, aDependTable)
@@ -747,7 +747,7 @@ Public Class CZenvitecDependParser
 		Dim strID As String = astrRelation.Substring(2)
 		If (Me.m_Groups Is Nothing) OrElse (Me.m_Blocks Is Nothing) Then Return CInvalidDepend.Exemplar
 		' оказалось, что часть параметров содержится в таблице типов параметров, а часть - в таблице структур
-		Dim aJoinedTreeTable As New CZenvitecJoinedTreeTable()
+		Dim aJoinedTreeTable As New CTrovisJoinedTreeTable()
 		If Not aJoinedTreeTable.Open(m_ModelDatabase.Database) Then Return CInvalidDepend.Exemplar
 		Dim iIndex As Integer = aJoinedTreeTable.Find("ID", strID, 0)
 		If (iIndex = -1) Then Return CInvalidDepend.Exemplar
@@ -875,7 +875,7 @@ Public Class CZenvitecDependParser
 		' "&VER.X" gives the version column "X".
 		Dim strName As String = astrRelation.Substring(VERREF.Length)
 
-		Dim aVerTable As CZenvitecVersionTable = m_ModelDatabase.Database.GetThisVersionTable
+		Dim aVerTable As CTrovisVersionTable = m_ModelDatabase.Database.GetThisVersionTable
 		If (aVerTable Is Nothing) Then Return CInvalidDepend.Exemplar
 
 		Dim bFound As Boolean, strVerString As String = String.Empty
@@ -937,7 +937,7 @@ Public Class CZenvitecDependParser
 				Dim strError As String = String.Format("invalid format string defined (see edit column)")
 				m_Context.TraceWarning(aParam, astrClass, strError)
 			Else
-				rAbsoluteTol = CZenvitecParameterTable.ParseValuePrecision(astrEdit, strEdit)
+				rAbsoluteTol = CTrovisParameterTable.ParseValuePrecision(astrEdit, strEdit)
 			End If
 			aEditDepend = New CConstDepend(strEdit)
 		End If
@@ -1011,7 +1011,7 @@ Public Class CZenvitecDependParser
 			' it, entries come later through the parse provider.
 			If Not m_ModelDatabase.IsJitParse Then
 				Rem list class from .pld
-				Dim aLabelDependTable As CZenvitecDependTable = _
+				Dim aLabelDependTable As CTrovisDependTable = _
 					CreateLabelTable(aConversion.ValueIfString, astrProperty)
 				If (aLabelDependTable Is Nothing) Then
 					Dim strError As String = String.Format("dependency table {0} not created", astrConversion)
@@ -1070,10 +1070,10 @@ Public Class CZenvitecDependParser
 		Return New CParamControlClass(aParam, astrProperty, aFunctionDepend)
 	End Function
 
-	Protected Function CreateLabelTable(ByVal astrTableName As String, ByVal astrProperty As String) As CZenvitecDependTable
+	Protected Function CreateLabelTable(ByVal astrTableName As String, ByVal astrProperty As String) As CTrovisDependTable
 		' An empty name gives Nothing, which callers report as a table not created.
 		If (astrTableName = String.Empty) Then Return Nothing
-		Dim aColumnTable As New CZenvitecTable()
+		Dim aColumnTable As New CTrovisTable()
 		If Not aColumnTable.Open(m_ModelDatabase, astrTableName) Then
 			Dim strError As String = String.Format("Table {0} not found in database {1}", astrTableName, m_ModelDatabase.Name)
 			m_Context.TraceError(strError)
@@ -1181,8 +1181,8 @@ Public Class CZenvitecDependParser
 			Return CInvalidDepend.Exemplar
 		End If
 
-		If CZenvitecParameterTable.IsListClass(astrProperty) Then
-			Dim aColumnTable As New CZenvitecTable()
+		If CTrovisParameterTable.IsListClass(astrProperty) Then
+			Dim aColumnTable As New CTrovisTable()
 			Dim bOpen As Boolean = aColumnTable.Open(m_ModelDatabase, m_ParamTable.GetParamClass(iParam))
 			If (Not bOpen) OrElse (Not aColumnTable.ColExists(astrColumn)) Then
 				Dim strError As String = _
@@ -1194,7 +1194,7 @@ Public Class CZenvitecDependParser
 			' The results are discarded; each call is kept because it caches that row's label
 			' table under its name for later list lookups.
 			For i As Integer = 0 To aColumnTable.RowCount - 1
-				Dim aLabelDependTable As CZenvitecDependTable = _
+				Dim aLabelDependTable As CTrovisDependTable = _
 					CreateLabelTable(aColumnTable.GetItemString(i, astrColumn), astrProperty)
 			Next
 		End If
@@ -1226,7 +1226,7 @@ Public Class CZenvitecDependParser
 	End Function
 
 	Public Shared Function IsProtocol(ByVal astrItem As String) As Boolean
-		Return CZenvitecSDCTable.IsProtocol(astrItem)
+		Return CTrovisSDCTable.IsProtocol(astrItem)
 	End Function
 
 	Public Shared Function IsRangeProperty(ByVal astrProperty As String) As Boolean
@@ -1274,7 +1274,7 @@ Public Class CZenvitecDependParser
 		Return """" & astrProperty & """"
 	End Function
 
-	Public ReadOnly Property Database() As CZenvitecDatabase
+	Public ReadOnly Property Database() As CTrovisDatabase
 		Get
 			Return m_ModelDatabase.Database
 		End Get
@@ -1350,7 +1350,7 @@ Public Class CZenvitecDependParser
 
 		strClass = m_ParamTable.GetClass(iParam)
 		' The raw range text is prepared according to the parameter's class before parsing.
-		strRange = CZenvitecParameterTable.PrepareRangeToParse(strRange, strClass)
+		strRange = CTrovisParameterTable.PrepareRangeToParse(strRange, strClass)
 
 		Return ParseRange(aParam, strRange, astrProperty)
 	End Function
@@ -1381,20 +1381,20 @@ Public Class CZenvitecDependParser
 		End If
 	End Function
 
-	Public Function ParseTable(ByVal aTable As CZenvitecTable, ByVal astrColumn As String, ByVal abIsViewProperty As Boolean) As CZenvitecDependTable
+	Public Function ParseTable(ByVal aTable As CTrovisTable, ByVal astrColumn As String, ByVal abIsViewProperty As Boolean) As CTrovisDependTable
 		' Table rows may contain parameter references, which need the device block.
 		If (Me.m_Block Is Nothing) Then _
 			Me.m_Block = DirectCast(Me.m_Blocks.GetBlock(Me.m_DevBlockName), CBlock)
 		Return ParseTable(aTable, astrColumn, abIsViewProperty, True)
 	End Function
 
-	Public Function ParseTable(ByVal astrTableName As String, ByVal astrColumn As String, ByVal abIsViewProperty As Boolean) As CZenvitecDependTable
-		Dim aTable As New CZenvitecTable()
+	Public Function ParseTable(ByVal astrTableName As String, ByVal astrColumn As String, ByVal abIsViewProperty As Boolean) As CTrovisDependTable
+		Dim aTable As New CTrovisTable()
 		If Not aTable.Open(m_ModelDatabase, astrTableName) Then Return Nothing
 		Return ParseTable(aTable, astrColumn, abIsViewProperty)
 	End Function
 
-	Public Function ParseBlockLinkedTable(ByVal aTable As CZenvitecTable) As CZenvitecDependTable
+	Public Function ParseBlockLinkedTable(ByVal aTable As CTrovisTable) As CTrovisDependTable
 		If m_Blocks Is Nothing Then Return Nothing
 		Me.m_Block = DirectCast(Me.m_Blocks.GetBlock(Me.m_DevBlockName), CBlock)
 		' The parameter table must belong to the device block for the references in the
@@ -1404,7 +1404,7 @@ Public Class CZenvitecDependParser
 		Return Me.ParseTable(aTable, String.Empty, False, True)
 	End Function
 
-	Public Function ParseGroups() As CZenvitecDependTable
+	Public Function ParseGroups() As CTrovisDependTable
 		If m_Groups Is Nothing Then Return Nothing
 		' The device block of the first non-empty group becomes the block that parameter
 		' references resolve against.
@@ -1414,11 +1414,11 @@ Public Class CZenvitecDependParser
 				m_Block = DirectCast(aGroup.Blocks.GetBlock(Me.m_DevBlockName), CBlock) : Exit For
 			End If
 		Next
-		Dim aJoinedTreeTable As New CZenvitecJoinedTreeTable()
+		Dim aJoinedTreeTable As New CTrovisJoinedTreeTable()
 		If Not aJoinedTreeTable.Open(Me.m_ModelDatabase.Database) Then Return Nothing
 		m_Context.StartSubParse("groups")
 		Me.m_ParamTable = Me.OpenContextFreeParamTable(Me.m_Block.Name)
-		Dim aDependTable As New CZenvitecDependTable()
+		Dim aDependTable As New CTrovisDependTable()
 		' The result of Parse is not checked; the table is returned even when some entries
 		' failed.
 		aDependTable.Parse(Me, aJoinedTreeTable, False)
@@ -1426,13 +1426,13 @@ Public Class CZenvitecDependParser
 		Return aDependTable
 	End Function
 
-	Public Function ParseBlock(ByVal aBlock As CBlock) As CZenvitecDependTable
+	Public Function ParseBlock(ByVal aBlock As CBlock) As CTrovisDependTable
 		m_ParamTable = OpenContextFreeParamTable(aBlock.Name)
 		If Not m_ParamTable.IsOpen Then Return Nothing
 		m_Block = aBlock
 		Dim astrProperties As String() = m_ParamTable.Properties
 		' One row per tag of the block and one column per property of the parameter table.
-		Dim aDependTable As New CZenvitecDependTable() : aDependTable.Create(m_Block.Tags.Count, astrProperties)
+		Dim aDependTable As New CTrovisDependTable() : aDependTable.Create(m_Block.Tags.Count, astrProperties)
 		Dim aParameter As CParameter, aProcessDepend As CProcessDepend, iParam As Integer = 0
 		Try
 			m_Context.StartSubParse(aBlock.Name)
@@ -1456,12 +1456,12 @@ Public Class CZenvitecDependParser
 		Return aDependTable
 	End Function
 
-	Public Function ParseSeparators() As CZenvitecDependTable
-		Dim aSeparatorsTable As New CZenvitecSeparatorTable
+	Public Function ParseSeparators() As CTrovisDependTable
+		Dim aSeparatorsTable As New CTrovisSeparatorTable
 		If Not aSeparatorsTable.Open(Me.Database) Then
 			Return Nothing
 		End If
-		Dim aDependTable As CZenvitecDependTable = ParseTable(aSeparatorsTable, String.Empty, False)
+		Dim aDependTable As CTrovisDependTable = ParseTable(aSeparatorsTable, String.Empty, False)
 		Return aDependTable
 	End Function
 
