@@ -384,7 +384,7 @@ Namespace ICS.Libraries.VirtDatabase
             Dim nCol As Integer = GetColIndex(astrColumn)
             If nCol = -1 Then Return
             Dim nCount As Integer = RowCount
-            Dim aItems As Object() = New Object(nCount - 1)() {}
+            Dim aItems(nCount - 1)() As Object
             Dim nOrder(nCount - 1) As Integer
             Dim nRow As Integer
             For nRow = 0 To nCount - 1
