@@ -140,7 +140,8 @@ Public Class CParserContext
     ''' <summary>
     ''' Names the current sub-parse, the table and column of the current source, the parameter
     ''' (aParam, else the source's) and the property, for example
-    ''' "Block1, table Block1:ContextFree, column Range, parameter P1, property Range".
+    ''' "Block1, table Block1:ContextFree, column Range, parameter P1, property Range: ", or ""
+    ''' when nothing is known.
     ''' </summary>
     Private Function GetLocation(ByVal aParam As CParameter, ByVal astrProperty As String) As String
         Dim aParts As New ArrayList
@@ -153,11 +154,12 @@ Public Class CParserContext
         End If
         If (aParam IsNot Nothing) Then aParts.Add("parameter " & aParam.Name)
         If (astrProperty <> String.Empty) Then aParts.Add("property " & astrProperty)
-        Return String.Join(", ", DirectCast(aParts.ToArray(GetType(String)), String()))
+        If (aParts.Count = 0) Then Return String.Empty
+        Return String.Join(", ", DirectCast(aParts.ToArray(GetType(String)), String())) & ": "
     End Function
 
     Public Sub TraceError(ByVal aParam As CParameter, ByVal astrProperty As String, ByVal astrMessage As String)
-        CTraceLog.TraceErrorCC(m_EventLog, "{0}: {1}", GetLocation(aParam, astrProperty), astrMessage)
+        CTraceLog.TraceErrorCC(m_EventLog, "{0}{1}", GetLocation(aParam, astrProperty), astrMessage)
     End Sub
 
     Public Sub TraceError(ByVal astrMessage As String)
@@ -165,7 +167,7 @@ Public Class CParserContext
     End Sub
 
     Public Sub TraceWarning(ByVal aParam As CParameter, ByVal astrProperty As String, ByVal astrMessage As String)
-        CTraceLog.TraceWarningCC(m_EventLog, "{0}: {1}", GetLocation(aParam, astrProperty), astrMessage)
+        CTraceLog.TraceWarningCC(m_EventLog, "{0}{1}", GetLocation(aParam, astrProperty), astrMessage)
     End Sub
 
     Public Sub TraceWarning(ByVal astrMessage As String)
