@@ -105,9 +105,15 @@ Public Class CHostEnvironment
         End Get
     End Property
 
+    ''' <summary>
+    ''' Ends with a path separator, since the library appends the DLL name to it (some hosts,
+    ''' e.g. a test runner under Mono, give the base folder without one).
+    ''' </summary>
     Public Overrides ReadOnly Property AppPath() As String
         Get
-            Return AppDomain.CurrentDomain.BaseDirectory
+            Dim strPath As String = AppDomain.CurrentDomain.BaseDirectory
+            If Not strPath.EndsWith(IO.Path.DirectorySeparatorChar) Then strPath &= IO.Path.DirectorySeparatorChar
+            Return strPath
         End Get
     End Property
 End Class
