@@ -116,7 +116,7 @@ Partial Public Class CFunctionDepend
     End Function
 
     ''' <summary>
-    ''' "[FUNC]" followed by the function's text; requires a parsed function.
+    ''' "[FUNC]" followed by the function's name; requires a parsed function.
     ''' </summary>
     Public Overrides ReadOnly Property Name() As String
         Get

@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports Example
 Imports MIDETRA.DTM.Model.DataModel
 
@@ -15,16 +16,43 @@ Public Class CSampleModel
         Return strFolder & IO.Path.DirectorySeparatorChar
     End Function
 
-    Public Shared Function Open() As CHostModel
+    ''' <summary>
+    ''' Each (pattern, replacement) pair changes the copy's model file before it is opened.
+    ''' </summary>
+    Public Shared Function Open(ByVal ParamArray astrPatterns() As String) As CHostModel
+        Dim strFolder As String = Folder()
+        Dim strFile As String = IO.Path.Combine(strFolder, "Device.xml")
+        Dim strText As String = IO.File.ReadAllText(strFile)
+        For nPos As Integer = 0 To astrPatterns.Length - 1 Step 2
+            Assert.Matches(astrPatterns(nPos), strText)
+            strText = Regex.Replace(strText, astrPatterns(nPos), astrPatterns(nPos + 1))
+        Next
+        IO.File.WriteAllText(strFile, strText)
         Dim aHost As New CHostModel
-        Assert.True(aHost.Open(Folder(), "Device.xml", New CVersionDesc("1.0", 12, 5, String.Empty), _
+        Assert.True(aHost.Open(strFolder, "Device.xml", New CVersionDesc("1.0", 12, 5, String.Empty), _
                                New CDictionaryDesc("Device", "App", 1031), "deu", 2))
         Return aHost
     End Function
 
-    Public Shared Function Build() As CHostModel
-        Dim aHost As CHostModel = Open()
+    Public Shared Function Build(ByVal ParamArray astrPatterns() As String) As CHostModel
+        Dim aHost As CHostModel = Open(astrPatterns)
         Assert.True(aHost.Build())
         Return aHost
+    End Function
+
+    ''' <summary>
+    ''' What the library traces while the action runs.
+    ''' </summary>
+    Public Shared Function Traced(ByVal aAction As Action) As String
+        Dim aWriter As New IO.StringWriter
+        Dim aListener As New TextWriterTraceListener(aWriter)
+        Trace.Listeners.Add(aListener)
+        Try
+            aAction()
+        Finally
+            aListener.Flush()
+            Trace.Listeners.Remove(aListener)
+        End Try
+        Return aWriter.ToString()
     End Function
 End Class

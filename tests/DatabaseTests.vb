@@ -9,23 +9,6 @@ Imports MIDETRA.DTM.Model.DataModel
 Public Class DatabaseTests
 
     ''' <summary>
-    ''' Collects what the library traces while it is listening.
-    ''' </summary>
-    Private Class CTraceText
-        Inherits TraceListener
-
-        Public Text As String = String.Empty
-
-        Public Overrides Sub Write(ByVal astrMessage As String)
-            Text &= astrMessage
-        End Sub
-
-        Public Overrides Sub WriteLine(ByVal astrMessage As String)
-            Text &= astrMessage & vbLf
-        End Sub
-    End Class
-
-    ''' <summary>
     ''' Exposes the dictionary's positions, which only the language table base may use.
     ''' </summary>
     Private Class CDictionaryProbe
@@ -45,17 +28,6 @@ Public Class DatabaseTests
             End Get
         End Property
     End Class
-
-    Private Shared Function Traced(ByVal aAction As Action) As String
-        Dim aListener As New CTraceText
-        Trace.Listeners.Add(aListener)
-        Try
-            aAction()
-        Finally
-            Trace.Listeners.Remove(aListener)
-        End Try
-        Return aListener.Text
-    End Function
 
     Private Shared Function NewModel(ByVal astrFolder As String, ByVal aVersion As CVersionDesc, ByVal aDictDesc As CDictionaryDesc) As CTrovisModelDatabase
         Return New CTrovisModelDatabase(astrFolder, "Device.xml", aVersion, aDictDesc, Nothing)
@@ -120,7 +92,7 @@ Public Class DatabaseTests
         Dim aModel As CTrovisModelDatabase = CSampleModel.Open().ModelDatabase
         Dim aTable As CLanguageTable = aModel.LanguageTable
         Dim strNope As String = String.Empty
-        Dim strTrace As String = Traced(Sub() strNope = aTable.GetText("Nope"))
+        Dim strTrace As String = CSampleModel.Traced(Sub() strNope = aTable.GetText("Nope"))
         Assert.Equal("?Nope", strNope)
         Assert.Contains("language key $Nope not found", strTrace)
         Assert.Equal("?Cancel", aTable.GetText("Cancel"))
@@ -306,7 +278,7 @@ Public Class DatabaseTests
         Assert.Equal(0, aLevels.GetLevelID("Service"))
         Assert.True(aLevels.Create(CSampleModel.Open().ModelDatabase))
         Dim nLevel As Integer = -1
-        Dim strTrace As String = Traced(Sub() nLevel = aLevels.GetLevelID("Bob"))
+        Dim strTrace As String = CSampleModel.Traced(Sub() nLevel = aLevels.GetLevelID("Bob"))
         Assert.Equal(0, nLevel)
         Assert.Contains("Bob", strTrace)
         Assert.Equal(0, aLevels.GetLevelID(9))

@@ -10,19 +10,6 @@ Imports MIDETRA.DTM.PrivateFunctions
 ''' the small value descriptors (jobs J8, J13, J14, J15, J17).
 ''' </summary>
 Public Class FunctionTests
-    Private Shared Function Traced(ByVal aAction As Action) As String
-        Dim aWriter As New IO.StringWriter
-        Dim aListener As New TextWriterTraceListener(aWriter)
-        Trace.Listeners.Add(aListener)
-        Try
-            aAction()
-        Finally
-            aListener.Flush()
-            Trace.Listeners.Remove(aListener)
-        End Try
-        Return aWriter.ToString()
-    End Function
-
     ''' <summary>
     ''' What the host's parameter subclass gets as the function of its external control.
     ''' </summary>
@@ -71,7 +58,7 @@ Public Class FunctionTests
         Assert.False(aFunction.IsExecutable(TypeCode.Double))
         Assert.True(aFunction.Execute(New IFunctionArgument() {}, aHost.Environment) Is CProcessValue.Empty)
         Dim strArgs As String = String.Empty
-        Dim strTrace As String = Traced(Sub() Assert.False(aFunction.Parse(aHost.Parser, "Max", strArgs, TypeCode.Boolean)))
+        Dim strTrace As String = CSampleModel.Traced(Sub() Assert.False(aFunction.Parse(aHost.Parser, "Max", strArgs, TypeCode.Boolean)))
         Assert.Contains("invalid return type Double of function Max must be Boolean", strTrace)
         ' A cell of a String column cannot hold the Double function.
         Assert.True(aHost.Parser.ParseProperty("Default", "=Max(&P_TEMP,10)") Is CInvalidDepend.Exemplar)
@@ -262,24 +249,5 @@ Public Class FunctionTests
         Assert.Equal("V1", aEnvironment.VersionInformationName)
         Assert.Equal(TOperationPhase.PHASE_UNDEFINED, aEnvironment.OperationPhase)
         Assert.Null(aEnvironment.EventLog)
-    End Sub
-
-    <Fact>
-    Public Sub VersionMainBlockAndViewPropertyDescriptors()
-        Dim aVersion As New CVersionDesc("1.0", 0, 5, Nothing)
-        Assert.Equal(String.Empty, aVersion.Manufacturer)
-        Assert.Equal("5", aVersion.DeviceType)
-        Assert.Equal(String.Empty, aVersion.SubDeviceType)
-        Dim aMainBlock As New CMainBlockDesc
-        Assert.Equal(9, aMainBlock.ParamCount)
-        Assert.Equal("PRECISION", aMainBlock(2).Name)
-        Assert.Equal("_MAIN.PRECISION", aMainBlock(2).IDName)
-        Assert.Equal("VALUE", aMainBlock(2).DataTypeStr)
-        Assert.Null(aMainBlock(9))
-        Dim aView As New CViewProperty
-        aView.Xor(True, False)
-        Assert.True(aView.GetState().Equals(True))
-        aView.Xor(True, True)
-        Assert.True(aView.GetState().IsNull)
     End Sub
 End Class

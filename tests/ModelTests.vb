@@ -48,22 +48,6 @@ Public Class ModelTests
         Return String.Join(" ", astrNames)
     End Function
 
-    ''' <summary>
-    ''' Builds the sample model from a copy whose Device.xml has one text replaced.
-    ''' </summary>
-    Private Shared Function BuildEdited(ByVal astrOld As String, ByVal astrNew As String) As CHostModel
-        Dim strFolder As String = CSampleModel.Folder()
-        Dim strFile As String = IO.Path.Combine(strFolder, "Device.xml")
-        Dim strText As String = IO.File.ReadAllText(strFile)
-        Assert.Contains(astrOld, strText)
-        IO.File.WriteAllText(strFile, strText.Replace(astrOld, astrNew))
-        Dim aHost As New CHostModel
-        Assert.True(aHost.Open(strFolder, "Device.xml", New CVersionDesc("1.0", 12, 5, String.Empty), _
-                               New CDictionaryDesc("Device", "App", 1031), "deu", 2))
-        Assert.True(aHost.Build())
-        Return aHost
-    End Function
-
     ' J9 parameter state letters, view and argument properties
 
     <Fact>
@@ -309,7 +293,7 @@ Public Class ModelTests
 
     <Fact>
     Public Sub ValidateListRefusesASecondCheckVersionParameter()
-        Dim aHost As CHostModel = BuildEdited("<State>RS</State>", "<State>RSV</State>")  ' P_ALARMS
+        Dim aHost As CHostModel = CSampleModel.Build("<State>RS</State>", "<State>RSV</State>")  ' P_ALARMS
         Assert.Equal(0, aHost.GetGroup("2").BuildValidateList().Count)
     End Sub
 
@@ -335,8 +319,8 @@ Public Class ModelTests
 
     <Fact>
     Public Sub ResponseLoadRunsThePostFunctionOfTheDirectionInChildren()
-        Dim aHost As CHostModel = BuildEdited("<PostWrite>=IsPositive(&amp;P_TEMP)</PostWrite>", _
-                                              "<PostWrite>=Assign(&amp;P_LIMIT,&amp;P_TEMP)</PostWrite>")  ' D_SERVICE
+        Dim aHost As CHostModel = CSampleModel.Build("<PostWrite>=IsPositive\(&amp;P_TEMP\)</PostWrite>", _
+                                                     "<PostWrite>=Assign(&amp;P_LIMIT,&amp;P_TEMP)</PostWrite>")  ' D_SERVICE
         Dim aRoot As CHostGroup = aHost.GetGroup("1")
         Dim aLimit As CParameter = aHost.GetParameter("P_LIMIT")
         aRoot.ResponseLoad(DOWN, False)

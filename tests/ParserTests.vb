@@ -1,4 +1,3 @@
-Imports System.Text.RegularExpressions
 Imports ICS.Libraries.ProcessModel
 Imports MIDETRA.DTM.Model.DataModel
 Imports Example
@@ -8,36 +7,6 @@ Imports Example
 ''' and classes (J7) on the sample model database.
 ''' </summary>
 Public Class ParserTests
-    Private Shared Function Traced(ByVal aAction As Action) As String
-        Dim aWriter As New IO.StringWriter
-        Dim aListener As New TextWriterTraceListener(aWriter)
-        Trace.Listeners.Add(aListener)
-        Try
-            aAction()
-        Finally
-            aListener.Flush()
-            Trace.Listeners.Remove(aListener)
-        End Try
-        Return aWriter.ToString()
-    End Function
-
-    ''' <summary>
-    ''' Opens (not builds) a fresh copy of the sample; each (pattern, replacement) pair changes its model file.
-    ''' </summary>
-    Private Shared Function OpenChanged(ByVal ParamArray astrPatterns() As String) As CHostModel
-        Dim strFolder As String = CSampleModel.Folder()
-        Dim strFile As String = IO.Path.Combine(strFolder, "Device.xml")
-        Dim strText As String = IO.File.ReadAllText(strFile)
-        For nPos As Integer = 0 To astrPatterns.Length - 1 Step 2
-            strText = Regex.Replace(strText, astrPatterns(nPos), astrPatterns(nPos + 1))
-        Next
-        IO.File.WriteAllText(strFile, strText)
-        Dim aHost As New CHostModel
-        Assert.True(aHost.Open(strFolder, "Device.xml", New CVersionDesc("1.0", 12, 5, String.Empty), _
-                               New CDictionaryDesc("Device", "App", 1031), "deu", 2))
-        Return aHost
-    End Function
-
     <Fact>
     Public Sub BlockAndGroupDescriptorsDescribeTheSampleModel()
         Dim aHost As CHostModel = CSampleModel.Build()
@@ -95,8 +64,8 @@ Public Class ParserTests
 
     <Fact>
     Public Sub LoadOrderUsesTheIdWhenAnOrderColumnIsMissing()
-        Dim aHost As CHostModel = OpenChanged("<DTM_UploadOrder(?: />|>[^<]*</DTM_UploadOrder>)", String.Empty)
-        Dim strTrace As String = Traced(Sub() Assert.True(aHost.Build()))
+        Dim aHost As CHostModel = CSampleModel.Open("<DTM_UploadOrder(?: />|>[^<]*</DTM_UploadOrder>)", String.Empty)
+        Dim strTrace As String = CSampleModel.Traced(Sub() Assert.True(aHost.Build()))
         Assert.Contains("Column DTM_DownloadOrder exists, however not column DTM_UploadOrder", strTrace)
         Dim aGroupDesc As New CTrovisGroupDesc(aHost.ModelDatabase)
         Assert.True(aGroupDesc.Open("2"))
@@ -169,7 +138,7 @@ Public Class ParserTests
         Dim aParser As CTrovisDependParser = aHost.Parser
         Dim aRelations() As String = {"&P_NOPE", "$Nope", "&VER.Nope", "STRUCT_NOPE", "=Nope(1)", "=Max(&P_TEMP,10)", "&T99"}
         Dim aDepends(aRelations.Length) As CProcessDepend
-        Dim strTrace As String = Traced(Sub()
+        Dim strTrace As String = CSampleModel.Traced(Sub()
             For nPos As Integer = 0 To aRelations.Length - 1
                 aDepends(nPos) = aParser.ParseProperty("Name", aRelations(nPos))
             Next
@@ -189,9 +158,9 @@ Public Class ParserTests
 
     <Fact>
     Public Sub ACyclicDependencyIsInvalidAndTraced()
-        Dim aHost As CHostModel = OpenChanged("<ShortName>""Tag""</ShortName>", "<ShortName>&amp;P_EDITOR.ShortName</ShortName>", _
+        Dim aHost As CHostModel = CSampleModel.Open("<ShortName>""Tag""</ShortName>", "<ShortName>&amp;P_EDITOR.ShortName</ShortName>", _
             "(<Name>\$EditorName</Name>\s*)<ShortName />", "$1<ShortName>&amp;P_TAG.ShortName</ShortName>")
-        Dim strTrace As String = Traced(Sub() Assert.True(aHost.Build()))
+        Dim strTrace As String = CSampleModel.Traced(Sub() Assert.True(aHost.Build()))
         Assert.Contains("cyclic dependency found &P_EDITOR.ShortName, currently parsed &P_EDITOR.ShortName -> &P_TAG.ShortName", strTrace)
         Assert.Equal("#NDEF#", aHost.GetParameter("P_TAG").ShortName)
         Assert.Equal("#NDEF#", aHost.GetParameter("P_EDITOR").ShortName)

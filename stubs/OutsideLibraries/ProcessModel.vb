@@ -862,18 +862,6 @@ Namespace ICS.Libraries.ProcessModel
             ReDim m_TransIds(anCount - 1)
             Array.Copy(aTransIds, m_TransIds, anCount)
         End Sub
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return m_TransIds.Length
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal anIndex As Integer) As IProcessTransId
-            Get
-                Return m_TransIds(anIndex)
-            End Get
-        End Property
     End Class
 
     ''' <summary>
@@ -1010,12 +998,6 @@ Namespace ICS.Libraries.ProcessModel
         Protected Sub New(ByVal astrName As String)
             m_strName = astrName
         End Sub
-
-        Public ReadOnly Property Name() As String
-            Get
-                Return m_strName
-            End Get
-        End Property
 
         Public MustOverride Sub Close()
         Public MustOverride Function Open() As Boolean
