@@ -63,8 +63,8 @@ Namespace ICS.Libraries.VirtDatabase
     ''' </summary>
     Public Class CSelectEqual
         Inherits CSelectCondition
-        Private m_strColumn As String
-        Private m_strValue As String
+        Protected m_strColumn As String
+        Protected m_strValue As String
 
         Public Sub New(ByVal astrColumn As String, ByVal astrValue As String)
             m_strColumn = astrColumn
@@ -91,13 +91,10 @@ Namespace ICS.Libraries.VirtDatabase
     ''' The cell starts with the value (ordinal); Null for a missing column.
     ''' </summary>
     Public Class CSelectStartsWith
-        Inherits CSelectCondition
-        Private m_strColumn As String
-        Private m_strValue As String
+        Inherits CSelectEqual
 
         Public Sub New(ByVal astrColumn As String, ByVal astrValue As String)
-            m_strColumn = astrColumn
-            m_strValue = astrValue
+            MyBase.New(astrColumn, astrValue)
         End Sub
 
         Public Overrides Function Execute(ByVal aTable As ITableQuery, ByVal anRow As Integer) As CTriState
@@ -105,15 +102,6 @@ Namespace ICS.Libraries.VirtDatabase
             If nCol = -1 Then Return CTriState.NULL
             Return New CTriState(aTable.GetItemString(anRow, nCol).StartsWith(m_strValue, StringComparison.Ordinal))
         End Function
-
-        ''' <summary>
-        ''' True for an empty column name.
-        ''' </summary>
-        Public Overrides ReadOnly Property IsEmpty() As Boolean
-            Get
-                Return String.IsNullOrEmpty(m_strColumn)
-            End Get
-        End Property
     End Class
 
     ''' <summary>
