@@ -572,7 +572,7 @@ Public Class CTrovisDependTable
 	
 	''' <summary>Joins the columns of the passed table to this table.</summary>
 	Public Overridable Function Join(ByVal aTable As CTrovisDependTable, ByVal astrSrcColumn As String, ByVal astrDstColumn As String) As CTrovisDependTable
-		Return Join(aTable, astrSrcColumn, astrDstColumn, aTable.m_strColNames)
+		Return Join(aTable, astrSrcColumn, astrDstColumn, Array.FindAll(aTable.m_strColNames, Function(astrName) astrName <> astrSrcColumn AndAlso astrName <> astrDstColumn))
 	End Function 'Join
 	
 	''' <summary>Create a dependency for each field of the table</summary>

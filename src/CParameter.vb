@@ -404,7 +404,7 @@ Public MustInherit Class CParameter
         End Get
     End Property
     Public Overridable Function GetValueFromTypeKey(ByVal astrKey As String, ByVal astrType As String) As ProcessModel.CProcessValue
-        Return GetPropertyValue(astrKey)
+        Return GetPropertyValue(astrKey, TypeCode.String)
     End Function
 
     Public Overrides Function ConfirmOrder(ByVal aOrder As ProcessModel.CProcessOrder, ByVal anPos As Integer) As Boolean

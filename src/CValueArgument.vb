@@ -44,7 +44,7 @@ Public Class CValueArgument
     ''' <summary>
     ''' Reads Nothing for no value or an empty one, else the held object. A write that differs
     ''' from the held value is stored, converted to the held value's data type if it has one,
-    ''' and marked as changed.
+    ''' and marked as changed; a write that does not convert is dropped.
     ''' </summary>
     Public Overridable Property Value() As Object Implements IFunctionArgument.Value
         Get
@@ -60,7 +60,7 @@ Public Class CValueArgument
             Else
                 NewValue = New CProcessValue(Value, m_Value.DataType)
             End If
-            If NewValue.Equals(m_Value) Then Return
+            If NewValue.Equals(m_Value) OrElse (NewValue.IsEmpty AndAlso Value IsNot Nothing) Then Return
             m_Value = NewValue
             m_bValueChanged = True
         End Set

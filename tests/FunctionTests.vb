@@ -159,6 +159,30 @@ Public Class FunctionTests
     End Sub
 
     <Fact>
+    Public Sub ArgumentTokensOfANumericParameterReadItsTextProperties()
+        Dim aHost As CHostModel = CSampleModel.Build()
+        Dim aTemperature As New CParamArgument(aHost.GetParameter("P_TEMP"))
+        Assert.Equal(New Object() {"°C", "Temperatur"}, New Object() {aTemperature.GetObjectFromToken("Unit"), aTemperature.GetObjectFromToken("Name")})
+        Dim aMode As IFunctionArgument = DirectCast(aHost.Parser.ParseProperty("Name", "&T21"), CGroupParamDepend).FuncArgument
+        Assert.Equal("Betriebsart", aMode.GetObjectFromToken("Name"))
+    End Sub
+
+    <Fact>
+    Public Sub AWrittenValueThatDoesNotConvertIsDropped()
+        Dim aHost As CHostModel = CSampleModel.Build()
+        Dim aLimit As CParameter = aHost.GetParameter("P_LIMIT")
+        aLimit.SetValue(New CProcessValue(5.0), False)
+        Dim aArgument As New CParamArgument(aLimit)
+        aArgument.Value = "abc"
+        Assert.Equal(IFunctionNotify.ftEvent.ftNothing, aArgument.Detach())
+        Assert.Equal(Of Object)(5.0, ValueOf(aLimit.Value))
+        Assert.False(HeardArgValue(aHost))
+        aArgument.Value = "12.5"
+        Assert.Equal(IFunctionNotify.ftEvent.ftArgValue, aArgument.Detach())
+        Assert.Equal(Of Object)(12.5, ValueOf(aLimit.Value))
+    End Sub
+
+    <Fact>
     Public Sub RemoteLoaderTakesOnlyDllOrExeAsFileAndMapsSubToEmpty()
         Dim aLoader As New CRemoteLoader(Nothing)
         Assert.True(aLoader.HasExtention("Funcs.DLL"))

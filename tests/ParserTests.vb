@@ -111,6 +111,21 @@ Public Class ParserTests
     End Sub
 
     <Fact>
+    Public Sub JoinGivesTheMatchingRowTheDependsOfTheOtherTable()
+        Dim aHost As CHostModel = CSampleModel.Build()
+        Dim aTable As CTrovisDependTable = aHost.Parser.ParseBlock(DirectCast(aHost.Blocks.GetBlock(New CProcessKey("PRMS")), CBlock))
+        Dim aNames As New CTrovisDependTable
+        aNames.Create(1, New String() {"ID", "Name"})
+        aNames.SetDepend(0, 0, aTable.GetDepend(6, aTable.GetColIndex("ID")))
+        Dim aName As CProcessDepend = aHost.Parser.ParseProperty("Name", """Code""")
+        aNames.SetDepend(0, 1, aName)
+        Dim aJoined As CTrovisDependTable = aTable.Join(aNames, "ID", "ID")
+        Assert.Equal(New Integer() {10, 19, 1}, New Integer() {aJoined.RowCount, aJoined.ColCount, aJoined.GetColIndex("Name")})
+        Assert.Same(aName, aJoined.GetDepend(6, aJoined.GetColIndex("Name")))
+        Assert.Same(aTable.GetDepend(5, aTable.GetColIndex("Name")), aJoined.GetDepend(5, aJoined.GetColIndex("Name")))
+    End Sub
+
+    <Fact>
     Public Sub ParsePropertyGivesTheDependOfEachExpressionKind()
         Dim aHost As CHostModel = CSampleModel.Build()
         Dim aParser As CTrovisDependParser = aHost.Parser
