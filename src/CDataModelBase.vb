@@ -688,7 +688,8 @@ Public Class CTrovisDependTable
 			If key IsNot Nothing AndAlso value IsNot Nothing Then
 				key = key.Resolve(Nothing)
 				value = value.Resolve(Nothing)
-				coll.Add(key.Value, value.Value)
+				' The first row of a key wins.
+				If Not coll.ContainsKey(key.Value) Then coll.Add(key.Value, value.Value)
 			End If
 		Next nRow 'nRow
 		Return coll

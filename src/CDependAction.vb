@@ -203,10 +203,11 @@ Public Class CDependAction
 
     ''' <summary>
     ''' Unlike the Execute methods, this calls GetValue directly with (direction, value) and does
-    ''' not consult m_bIsEmpty or m_Action. Pass RAWTODISPLAY or DISPLAYTORAW as the direction.
-    ''' abCalled is left unchanged.
+    ''' not consult m_Action; without a function (an empty dependency) it gives an empty string.
+    ''' Pass RAWTODISPLAY or DISPLAYTORAW as the direction. abCalled is left unchanged.
     ''' </summary>
     Public Function ExecuteConversion(ByVal abRawToDisplay As Boolean, ByVal aValue As CProcessValue, ByRef abCalled As Boolean) As String
+        If (m_FuncDepend Is Nothing) Then Return String.Empty
         Dim value As CProcessValue = m_FuncDepend.GetValue(New CProcessValue() {New CProcessValue(CObj(abRawToDisplay)), New CProcessValue(aValue)})
         Return value.ToString()
     End Function

@@ -133,8 +133,16 @@ Public Function Parse(ByVal aParser As CTrovisDependParser, ByVal aParam As CPar
     m_Function = aFunction
     ' Without arguments m_ArgDepend is not touched, so a new instance keeps Nothing.
     If strFuncArgs = String.Empty Then Return True
-    ' Commas split regardless of nesting: "a, g(b, c)" gives three pieces.
-    Dim strArgs() As String = strFuncArgs.Split(New Char() {","c})
+    ' Only commas outside parentheses split: "a, g(b, c)" gives the two pieces "a" and
+    ' "g(b, c)".
+    Dim aChars() As Char = strFuncArgs.ToCharArray()
+    Dim nDepth As Integer = 0
+    For nPos As Integer = 0 To aChars.Length - 1
+        If aChars(nPos) = "("c Then nDepth += 1
+        If aChars(nPos) = ")"c Then nDepth -= 1
+        If aChars(nPos) = ","c AndAlso nDepth = 0 Then aChars(nPos) = ControlChars.NullChar
+    Next
+    Dim strArgs() As String = New String(aChars).Split(ControlChars.NullChar)
     Dim aArgTable As New CTrovisDependTable
     aArgTable.Create(strArgs.Length, 1)
     Dim nValidArgs As Integer = 0

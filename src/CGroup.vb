@@ -190,11 +190,12 @@ Public MustInherit Class CGroup
     ''' <returns>False if error occured. If no action was called, true is returned.</returns>
     Private Function ExecuteBoolAction(ByVal astrPropName As String, ByVal aAction As CCallContext.eAction, _
                                        ByRef abCalled As Boolean) As Boolean
-        ' An empty property name reports failure, not "nothing called". This method needs
-        ' m_Dependences, which PrepareInit sets only when the group ID has a record.
+        ' An empty property name reports failure, not "nothing called". A group without a
+        ' record (PrepareInit sets m_Dependences only when the group ID has one) calls nothing.
         If astrPropName = String.Empty Then
             Return False
         End If
+        If m_Dependences Is Nothing Then Return True
 
         Dim lDepend As CProcessDepend = m_Dependences.GetDepend(astrPropName)
 
@@ -749,8 +750,9 @@ Public MustInherit Class CGroup
     ''' </summary>
     Protected ReadOnly Property IsControl() As Boolean
         Get
-            ' This needs m_Dependences to be set by PrepareInit. Only a function depend on
-            ' "View" can mark the group as a control.
+            ' A group without a record is no control. Only a function depend on "View" can
+            ' mark the group as a control.
+            If m_Dependences Is Nothing Then Return False
             Dim lDepend As CProcessDepend = m_Dependences.GetDepend("View")
             lDepend = lDepend.Resolve(Nothing)
 
@@ -764,6 +766,7 @@ Public MustInherit Class CGroup
     End Property
 
     Protected Function GetExternalControlDepend() As CFunctionDepend
+        If m_Dependences Is Nothing Then Return Nothing
         Dim lDepend As CProcessDepend = m_Dependences.GetDepend("View")
 
         Dim lActionDep As New CDependAction(lDepend, "View", CCallContext.eAction.aaGetExtControl, Me.Name)
@@ -1235,6 +1238,8 @@ Public MustInherit Class CGroup
                 ' aIncludeInvisibleParameter is True.
                 If lItem.IsVisible(Environment.UserLevel) OrElse aIncludeInvisibleParameter Then
                     lParam = lItem.Accessor.GetParameter(lItem.Key)
+                    ' An item whose name is no tag of the group's blocks adds nothing.
+                    If lParam Is Nothing Then Continue For
 
                     If lParam.IsModified Then m_State = m_State Or eState.gsModified
 
@@ -1434,6 +1439,7 @@ Public MustInherit Class CGroup
     ''' </summary>
     Public Function GetSeparatedItems(ByVal astrKey As String) As CGroupItem() Implements IGroupItemAccessor.GetSeparatedItems
         Dim lIndex As Integer = Me.FindGroupItem(astrKey)
+        If lIndex = -1 Then Return New CGroupItem() {}
         Dim lItem As CGroupItem = CType(Me.m_Items(lIndex), CGroupItem)
 
         If lItem.Type <> "_SEPARATOR" Then

@@ -56,8 +56,8 @@ Public Class CGroupArgument
 
             m_Group.GetArgProperties(dirProperties, Nothing, m_nUserLevel)
             ' An override is stored only when the value differs from the group's. Writing the
-            ' group's own value leaves any earlier override in place.
-            If (dirProperties.DirectoryFlags <> Value) Then m_DirectoryFlags = New CArgProperties(Value)
+            ' group's own value drops any earlier override.
+            If (dirProperties.DirectoryFlags <> Value) Then m_DirectoryFlags = New CArgProperties(Value) Else m_DirectoryFlags = New CArgProperties
         End Set
     End Property
 
@@ -99,7 +99,7 @@ Public Class CGroupArgument
             m_Group.GetArgProperties(Nothing, treeProperties, m_nUserLevel)
             ' Same rule as DirectoryFlags: only a value that differs from the group's becomes an
             ' override.
-            If (treeProperties.TreeItemFlags <> Value) Then m_TreeItemFlags = New CArgProperties(Value)
+            If (treeProperties.TreeItemFlags <> Value) Then m_TreeItemFlags = New CArgProperties(Value) Else m_TreeItemFlags = New CArgProperties
         End Set
     End Property
 End Class

@@ -70,8 +70,8 @@ Public Class CGroupParamArgument
 
             m_GroupItem.GetArgProperties(treeProperties, m_nUserLevel)
             ' An override is stored only when the value differs from the group item's; an equal
-            ' value keeps any earlier override.
-            If (treeProperties.TreeItemFlags <> Value) Then m_TreeItemFlags = New CArgProperties(Value)
+            ' value drops any earlier override.
+            If (treeProperties.TreeItemFlags <> Value) Then m_TreeItemFlags = New CArgProperties(Value) Else m_TreeItemFlags = New CArgProperties
         End Set
     End Property
 End Class

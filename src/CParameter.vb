@@ -54,8 +54,8 @@ Public MustInherit Class CParameter
     Private Overloads Function ExecuteBoolAction(ByVal astrPropName As String, _
                                                 ByVal aAction As CCallContext.eAction, _
                                                 ByRef abCalled As Boolean) As Boolean
-        ' An empty action name returns False before any dependency lookup.
-        If astrPropName = String.Empty Then
+        ' An empty action name, or no dependencies, returns False before any dependency lookup.
+        If astrPropName = String.Empty OrElse m_Dependences Is Nothing Then
             Return False
         End If
         Dim DependRecord As CProcessDepend = m_Dependences.GetDepend(astrPropName)
@@ -321,11 +321,11 @@ Public MustInherit Class CParameter
 
             Dim strState As String = GetPropertyString("State")
             ' The third argument is the value the getter falls back to when the tri-state is
-            ' null: the State letter for R, W and N, and the tag state for Invalid and
-            ' Modified. Visible and Locked have no such fallback.
+            ' null: the State letter for R, W and N (none in the undefined marker), and the tag
+            ' state for Invalid and Modified. Visible and Locked have no such fallback.
             m_ViewProperties.SetXorEnabled(CParamProperties.eProperties.ptReadable, Value.Readable, strState.IndexOf("R") <> -1)
             m_ViewProperties.SetXorEnabled(CParamProperties.eProperties.ptWriteable, Value.Writeable, strState.IndexOf("W") <> -1)
-            m_ViewProperties.SetXorEnabled(CParamProperties.eProperties.ptNonPersistent, Value.NonPersistent, strState.IndexOf("N") <> -1)
+            m_ViewProperties.SetXorEnabled(CParamProperties.eProperties.ptNonPersistent, Value.NonPersistent, IsStateSet("N"))
 
             Dim sState As CProcessTagState = State
 

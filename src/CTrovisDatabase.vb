@@ -154,6 +154,7 @@ Public Class CTrovisDatabase
         End If
 
         If Not OpenDataSet(m_DataSet, m_strFilename) Then
+            m_DataSet = Nothing
             Return False
         End If
         ' Without a version descriptor, any readable file is accepted.

@@ -54,7 +54,7 @@ Public Class CTrovisDependParser
 
 	End Structure
 
-	Private Structure TTable
+	Private Class TTable
 
 		Public m_strType As String
 		Public m_Items As TItem()
@@ -68,7 +68,7 @@ Public Class CTrovisDependParser
 			m_pCompare = pCompare
 		End Sub
 
-	End Structure
+	End Class
 
 	''' <summary>
 	''' Keys are matched with StartsWith and the first match wins, so "&amp;T", "&amp;VER." and
@@ -140,9 +140,9 @@ Public Class CTrovisDependParser
 		AddressOf CreateInvalid, AddressOf CompareStartsWith)
 
 	''' <summary>
-	''' TTable is a Structure, so this array holds copies of the four tables, sharing only their
-	''' m_Items arrays. Shared fields initialise in textual order, so this must stay below the
-	''' four tables or it would copy empty structures.
+	''' This array holds the four tables themselves, so items that AddCreators puts into it are
+	''' seen through the named tables. Shared fields initialise in textual order, so this must
+	''' stay below the four tables or it would hold Nothing.
 	''' </summary>
 	Private Shared m_gMapTables As TTable() = New TTable() { _
 		m_gBasicTable, _
@@ -670,8 +670,8 @@ Public Class CTrovisDependParser
 	End Function
 
 	''' <summary>
-	''' Items whose key already exists replace that creator in the shared item array, which the
-	''' named tables also see. An empty list succeeds and an unknown table type fails.
+	''' Items whose key already exists replace that creator, and new items are appended; the named
+	''' tables see both. An empty list succeeds and an unknown table type fails.
 	''' </summary>
 	Protected Shared Function AddCreators(ByVal astrType As String, ByVal aItems As TItem()) As Boolean
 		If (aItems.Length = 0) Then Return True
@@ -1053,9 +1053,9 @@ Public Class CTrovisDependParser
 		If (aFunctionProcessDepend Is CInvalidDepend.Exemplar) Then
 			Return CInvalidDepend.Exemplar
 		End If
-		' A constant that is not a function is rejected; anything accepted here must be a
-		' CFunctionDepend for the DirectCast below.
-		If (aFunctionProcessDepend.IsIndepend) AndAlso TypeOf (aFunctionProcessDepend) IsNot CFunctionDepend Then
+		' Anything that is not a function, a constant or a reference, is rejected; anything
+		' accepted here must be a CFunctionDepend for the DirectCast below.
+		If TypeOf (aFunctionProcessDepend) IsNot CFunctionDepend Then
 			Dim strError As String = String.Format("No function defined in edit column")
 			m_Context.TraceError(aParam, astrProperty, strError)
 			Return CInvalidDepend.Exemplar
@@ -1255,7 +1255,7 @@ Public Class CTrovisDependParser
 			If iEnd <> -1 OrElse iSep <> -1 Then Return False
 			Return True
 		Else
-			If iEnd <> astrItem.Length - 1 OrElse iStart > iSep Then Return False
+			If iEnd <> astrItem.Length - 1 OrElse (iSep <> -1 AndAlso iStart > iSep) Then Return False
 		End If
 		astrItem = astrItem.Substring(iStart + 1, iEnd - iStart - 1)
 		astrItem = astrItem.Replace(" ", "")
@@ -1397,6 +1397,7 @@ Public Class CTrovisDependParser
 	Public Function ParseBlockLinkedTable(ByVal aTable As CTrovisTable) As CTrovisDependTable
 		If m_Blocks Is Nothing Then Return Nothing
 		Me.m_Block = DirectCast(Me.m_Blocks.GetBlock(Me.m_DevBlockName), CBlock)
+		If Me.m_Block Is Nothing Then Return Nothing
 		' The parameter table must belong to the device block for the references in the
 		' table's rows.
 		Me.m_ParamTable = Me.OpenContextFreeParamTable(Me.m_Block.Name)
@@ -1414,6 +1415,7 @@ Public Class CTrovisDependParser
 				m_Block = DirectCast(aGroup.Blocks.GetBlock(Me.m_DevBlockName), CBlock) : Exit For
 			End If
 		Next
+		If m_Block Is Nothing Then Return Nothing
 		Dim aJoinedTreeTable As New CTrovisJoinedTreeTable()
 		If Not aJoinedTreeTable.Open(Me.m_ModelDatabase.Database) Then Return Nothing
 		m_Context.StartSubParse("groups")

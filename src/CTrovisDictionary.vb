@@ -107,6 +107,7 @@ Public Class CTrovisDictionary
         'App Dictionary is optional
         strTableId = aLangDesc.GetTableId(1)
         If strTableId = String.Empty Then
+            m_AppLangTable = Nothing
             Return bOkModelLang
         End If
         If m_AppLangTable Is Nothing Then

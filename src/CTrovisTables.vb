@@ -444,6 +444,7 @@ Public Class CTrovisModelDatabase
 	End Function
 	Public Overrides Sub Close()
 		m_Database.Close()
+		If m_CommonBase IsNot Nothing Then m_CommonBase.Close()
 	End Sub
 	Public Overrides ReadOnly Property IsOpen() As Boolean
 		Get

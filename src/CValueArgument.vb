@@ -161,7 +161,7 @@ Public Class CParamArgument
 
     ''' <summary>
     ''' A write becomes a local override only when it differs from the parameter's flags; an
-    ''' equal write keeps an earlier override.
+    ''' equal write drops an earlier override.
     ''' </summary>
     Public Overrides Property ParameterFlags() As TParameterFlags
         Get
@@ -169,7 +169,7 @@ Public Class CParamArgument
             Return m_Parameter.ArgProperties.ParameterFlags
         End Get
         Set(ByVal Value As TParameterFlags)
-            If m_Parameter.ArgProperties.ParameterFlags <> Value Then m_ParameterFlags = New CArgProperties(Value)
+            If m_Parameter.ArgProperties.ParameterFlags <> Value Then m_ParameterFlags = New CArgProperties(Value) Else m_ParameterFlags = New CArgProperties
         End Set
     End Property
 
@@ -233,7 +233,7 @@ Public Class CSeparatorArgument
             Return m_Separator.ArgProperties.SeparatorFlags
         End Get
         Set(ByVal Value As TSeparatorFlags)
-            If m_Separator.ArgProperties.SeparatorFlags <> Value Then m_SeparatorFlags = New CArgProperties(Value)
+            If m_Separator.ArgProperties.SeparatorFlags <> Value Then m_SeparatorFlags = New CArgProperties(Value) Else m_SeparatorFlags = New CArgProperties
         End Set
     End Property
 

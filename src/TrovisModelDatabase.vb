@@ -1234,9 +1234,9 @@ Public Class CTrovisGroupDesc
 
             ' and for containig the parameters
             condition = New CSelectEqual("Parent ID", astrGroupId)
-            m_Blocks = m_Items.Select(condition, "SortID")
+            m_Blocks = m_GroupParamTable.Select(condition, "SortID")
 
-            ' The block name is resolved only when the group has items. With no rows
+            ' The block name is resolved only when the group has parameters. With no rows
             ' BlockCount is 0 and GetBlockName returns an empty string, so a name left over
             ' from an earlier Open is never returned.
             If m_Blocks.RowCount > 0 Then
@@ -1326,7 +1326,7 @@ Public Class CTrovisGroupDesc
     Public Overrides ReadOnly Property BlockCount() As Integer
         Get
             ' A group has at most one block, the main parameter table, and only when it has
-            ' items.
+            ' parameters.
             If m_Blocks.RowCount = 0 Then
                 Return 0
             Else
