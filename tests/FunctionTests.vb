@@ -79,6 +79,10 @@ Public Class FunctionTests
         Assert.Equal(Of Object)(20.0, ValueOf(aDepend.Execute(CCallContext.eAction.aaReadDevice)))
         Assert.Equal(TCurrentAction.efReadDevice, aHost.Environment.CurrentAction)
         Assert.Equal(CCallContext.eAction.aaUnkown, aHost.CallContext.CurrentAction)
+        ' A nested call keeps its own commas.
+        Dim aNested As New CFunctionDepend(aHost, aHost)
+        Assert.True(aNested.Parse(aHost.Parser, aHost.GetParameter("P_TEMP"), "=Max(&P_TEMP,=HexConvert(0,1E))", "Default", TypeCode.Double))
+        Assert.Equal(Of Object)(30.0, ValueOf(aNested.Value))
     End Sub
 
     <Fact>
@@ -104,6 +108,7 @@ Public Class FunctionTests
         Assert.True(aEmpty.IsExecutable(TypeCode.Boolean))
         Assert.True(aEmpty.ExecuteBool(bCalled))
         Assert.False(bCalled)
+        Assert.Equal(String.Empty, aEmpty.ExecuteConversion(CDependAction.RAWTODISPLAY, New CProcessValue(1.0), bCalled))
         Dim aMax As New CDependAction(ParseMax(aHost), "PreEdit", CCallContext.eAction.aaUnkown, "P_TEMP")
         Assert.False(aMax.IsExecutable(TypeCode.Boolean))
         Assert.True(aMax.IsExecutable(New TypeCode() {TypeCode.String, TypeCode.Double}))
@@ -224,9 +229,20 @@ Public Class FunctionTests
         Dim aArgument As New CParamArgument(aTemperature)
         aArgument.ParameterFlags = aFlags
         Assert.Equal(IFunctionNotify.ftEvent.ftNothing, aArgument.Detach())
+        ' Writing the parameter's own flags back drops the earlier write.
+        aArgument.ParameterFlags = aFlags Or TParameterFlags.efParamLocked
+        aArgument.ParameterFlags = aFlags
+        Assert.Equal(IFunctionNotify.ftEvent.ftNothing, aArgument.Detach())
         aArgument.ParameterFlags = aFlags Or TParameterFlags.efParamLocked
         Assert.Equal(IFunctionNotify.ftEvent.ftArgState, aArgument.Detach())
         Assert.True(aTemperature.IsLocked)
+        ' So does a group item's own tree flags, written back to a separator argument.
+        Dim aGroup As CHostGroup = aHost.GetGroup("2")
+        Dim aSeparator As New CGroupSeparatorArgument(aGroup.GetItem("10"), aGroup.IGIAGetSeparator("10"))
+        Dim aTreeFlags As TTreeItemFlags = aSeparator.TreeItemFlags
+        aSeparator.TreeItemFlags = aTreeFlags Xor TTreeItemFlags.efTreeItemLocked
+        aSeparator.TreeItemFlags = aTreeFlags
+        Assert.Equal(aTreeFlags, aSeparator.TreeItemFlags)
     End Sub
 
     <Fact>

@@ -73,6 +73,10 @@ Public Class ModelTests
         Dim aLoose As New CHostParameter("P_LOOSE", TypeCode.Double, aHost)
         Assert.True(aLoose.IsStateSet(String.Empty))
         Assert.False(aLoose.IsStateSet("R") OrElse aLoose.IsReadable OrElse aLoose.IsWriteable OrElse aLoose.IsNonPersistent)
+        Dim aLooseProps As CArgProperties = aLoose.ArgProperties
+        aLooseProps.NonPersistent = True
+        aLoose.ArgProperties = aLooseProps
+        Assert.True(aLoose.IsNonPersistent)
         Dim aTemp As CParameter = aHost.GetParameter("P_TEMP")  ' State RW
         Assert.False(aTemp.IsStateSet("RWS"))
         aTemp.SetEnabled("READ", False)
@@ -207,6 +211,7 @@ Public Class ModelTests
         Dim aHost As CHostModel = CSampleModel.Build()
         Dim aTemp As CParameter = aHost.GetParameter("P_TEMP")
         Assert.True(aTemp.ConfirmOrder(New COpenOrder(0, True, False), 0))  ' no PreRead
+        Assert.False(New CHostParameter("P_LOOSE", TypeCode.Double, aHost).ConfirmOrder(New COpenOrder(0, True, False), 0))
         Dim aNone As New COpenOrder(1, False, False)
         Assert.False(aTemp.ConfirmOrder(aNone, 0))
         aNone.SetSync()
@@ -315,6 +320,23 @@ Public Class ModelTests
         Assert.False(aMeasure.IsModified)
         aMeasure.UpdateState(True)
         Assert.True(aMeasure.IsModified)
+        ' Over a block without tags, the group's parameter items add nothing.
+        Dim aDesc As New CTrovisGroupDesc(aHost.ModelDatabase)
+        Assert.True(aDesc.Open("2"))
+        Dim aPool As New CProcessBlockList
+        aPool.Add(New CHostBlock(aHost, New CProcessKey("PRMS")))
+        Dim aBare As New CHostGroup(aHost)
+        aBare.Create(aDesc, aPool)
+        aBare.UpdateState(True)
+        Assert.False(aBare.IsModified)
+    End Sub
+
+    <Fact>
+    Public Sub AGroupWithoutRecordCallsNothingAndIsNoControl()
+        Dim aGroup As New CHostGroup(CSampleModel.Build())
+        Assert.True(aGroup.DoPreEdit())
+        Dim aIsControl As Reflection.PropertyInfo = GetType(CGroup).GetProperty("IsControl", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Assert.False(CBool(aIsControl.GetValue(aGroup, Nothing)))
     End Sub
 
     <Fact>

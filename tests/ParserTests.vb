@@ -182,10 +182,46 @@ Public Class ParserTests
         Assert.Equal("Messstelle", aHost.GetParameter("P_TAG").Label)
     End Sub
 
+    ''' <summary>
+    ''' A parser that adds a creator of its own for relations starting with "~".
+    ''' </summary>
+    Private Class CTildeParser
+        Inherits CTrovisDependParser
+
+        Public Sub New(ByVal aHost As CHostModel)
+            MyBase.New(aHost.ModelDatabase, aHost, Nothing)
+        End Sub
+
+        Public Shared Function AddTilde() As Boolean
+            Return AddCreators(BASIC, New TItem() {New TItem("~", AddressOf CreateTilde)})
+        End Function
+
+        Private Shared Function CreateTilde(ByVal aParser As CTrovisDependParser, ByVal astrArgs As String(), ByVal aParam As CParameter, _
+                                            ByVal astrProperty As String, ByVal aDependences As CProcessDepend()) As CProcessDepend
+            Return New CConstValueDepend(astrArgs(0).Substring(1))
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub AnAddedCreatorParsesItsRelations()
+        Assert.True(CTildeParser.AddTilde())
+        Assert.Equal("abc", CSampleModel.Build().Parser.ParseProperty("Name", "~abc").Value.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub WithoutTheDeviceBlockGroupsAndLinkedTablesAreNotParsed()
+        Dim aHost As CHostModel = CSampleModel.Build()
+        Dim aParser As New CTrovisDependParser(aHost.ModelDatabase, aHost, Nothing)
+        aParser.Create(aHost.Groups, aHost.Blocks, New CProcessKey("NOPE"), aHost, aHost)
+        Assert.Null(aParser.ParseGroups())
+        Assert.Null(aParser.ParseBlockLinkedTable(New CTrovisTable()))
+    End Sub
+
     <Fact>
     Public Sub IsRangeFuncNeedsEveryArgumentAfterTheFirst()
         Assert.True(CTrovisDependParser.IsRangeFunc("=F(a,b)"))
         Assert.True(CTrovisDependParser.IsRangeFunc(" =F "))
+        Assert.True(CTrovisDependParser.IsRangeFunc("=F(a)"))
         Assert.False(CTrovisDependParser.IsRangeFunc("=F(a,)"))
         Assert.False(CTrovisDependParser.IsRangeFunc("=F(a,b"))
         Assert.False(CTrovisDependParser.IsRangeFunc("""=F(a,b)"""))
