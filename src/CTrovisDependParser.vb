@@ -1053,7 +1053,7 @@ Public Class CTrovisDependParser
 		If (aFunctionProcessDepend Is CInvalidDepend.Exemplar) Then
 			Return CInvalidDepend.Exemplar
 		End If
-		' Anything that is not a function, a constant or a reference, is rejected; anything
+		' Anything but a function, be it a constant or a reference, is rejected; anything
 		' accepted here must be a CFunctionDepend for the DirectCast below.
 		If TypeOf (aFunctionProcessDepend) IsNot CFunctionDepend Then
 			Dim strError As String = String.Format("No function defined in edit column")
