@@ -112,7 +112,7 @@ Public Class FunctionTests
         Dim aMax As New CDependAction(ParseMax(aHost), "PreEdit", CCallContext.eAction.aaUnkown, "P_TEMP")
         Assert.False(aMax.IsExecutable(TypeCode.Boolean))
         Assert.True(aMax.IsExecutable(New TypeCode() {TypeCode.String, TypeCode.Double}))
-        ' A parameter without a class has no external control; no exception (mend A3.20).
+        ' A parameter without a class has no external control; no exception.
         Assert.Null(ExternalControlDepend(New CHostParameter("P_NEW", TypeCode.String, aHost)))
     End Sub
 

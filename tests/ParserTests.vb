@@ -80,7 +80,7 @@ Public Class ParserTests
         Assert.False(aBlockData.Select(New CProcessKey("NOBLOCK")))
         Assert.True(aBlockData.Select(New CProcessKey("PRMS")))
         Assert.Equal("abc", aBlockData.GetTagData("P_TAG", String.Empty).StartValue)
-        ' A new Select starts the search again at the first row (A3.22).
+        ' A new Select starts the search again at the first row.
         Assert.True(aBlockData.Select(New CProcessKey("PRMS")))
         Dim aTagData As CProcessTagData = aBlockData.GetTagData("P_LIMIT", String.Empty)
         Assert.Equal(New String() {"P_TEMP", "°C", "0..100", "100"}, _
