@@ -19,8 +19,7 @@ Public Class CCommDepend
     ''' </summary>
     Protected Overrides Function GetValue() As CProcessValue
         Dim aParam As CParameter = CType(m_ProcessTag, CParameter)
-        Dim aProcValue As New CProcessValue(aParam.ResolveServerKey, TypeCode.String)
-        Return aProcValue
+        Return New CProcessValue(aParam.ResolveServerKey, TypeCode.String)
     End Function
 
     Public Overrides ReadOnly Property Name() As String
@@ -31,8 +30,7 @@ Public Class CCommDepend
 
     Public Overridable ReadOnly Property FuncArgument() As IFunctionArgumentEx Implements IPrivateFunctionArg.FuncArgument
         Get
-            Dim aValue As CProcessValue = Value
-            Return New CValueArgument(aValue)
+            Return New CValueArgument(Value)
         End Get
     End Property
 

@@ -36,8 +36,7 @@ Public Class CConstValueDepend
     ''' </summary>
     Public Overridable ReadOnly Property FuncArgument() As IFunctionArgumentEx Implements IPrivateFunctionArg.FuncArgument
         Get
-            Dim aValue As CProcessValue = GetValue()
-            Return New CValueArgument(aValue)
+            Return New CValueArgument(GetValue())
         End Get
     End Property
 

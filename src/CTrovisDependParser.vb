@@ -173,7 +173,6 @@ Public Class CTrovisDependParser
 	End Sub
 
 	Protected Sub New(ByVal aEventLog As IEventLog)
-		m_Dependences = New CParserCollection()
 		m_Context = New CParserContext(aEventLog)
 	End Sub
 
@@ -422,8 +421,7 @@ Public Class CTrovisDependParser
 			Dim pDependence As CProcessDepend = aParser.ParseParamProp(aParam, astrArgs(0))
 			' The referenced property's dependency is wrapped together with the property name
 			' and the parameter it belongs to.
-			Dim pParamProp As New CParamPropDepend(astrProperty, aParam, pDependence)
-			Return pParamProp
+			Return New CParamPropDepend(astrProperty, aParam, pDependence)
 		End If
 	End Function
 
@@ -450,8 +448,7 @@ Public Class CTrovisDependParser
 			Return CInvalidDepend.Exemplar
 		Else
 			Dim pDependence As CProcessDepend = aParser.ParseParamClass(aParam)
-			Dim pParamProp As New CParamPropDepend(astrProperty, aParam, pDependence)
-			Return pParamProp
+			Return New CParamPropDepend(astrProperty, aParam, pDependence)
 		End If
 	End Function
 
@@ -744,7 +741,7 @@ Public Class CTrovisDependParser
 		If aDepend IsNot Nothing Then Return aDepend
 
 		' "&T123" gives the ID "123".
-		Dim strID As String = astrRelation.Substring(2)
+		Dim strID As String = astrRelation.Substring(TREEREF.Length)
 		If (Me.m_Groups Is Nothing) OrElse (Me.m_Blocks Is Nothing) Then Return CInvalidDepend.Exemplar
 		' оказалось, что часть параметров содержится в таблице типов параметров, а часть - в таблице структур
 		Dim aJoinedTreeTable As New CTrovisJoinedTreeTable()
@@ -802,18 +799,18 @@ Public Class CTrovisDependParser
 			m_Context.TraceError(aParam, astrProperty, strError)
 			Return CInvalidDepend.Exemplar
 		End If
-		Dim strPropName As String = String.Empty, strName As String = String.Empty
+		Dim strParamName As String = String.Empty, strPropName As String = String.Empty
 		' Split at the first dot: "&P1.Range.Min" gives parameter "P1" and property
 		' "Range.Min"; "&P1" gives an empty property, which selects the parameter value.
 		Dim iDot As Integer = astrRelation.IndexOf(".")
 		If (iDot = -1) Then
-			strPropName = astrRelation.Substring(1).Trim() : strName = String.Empty
+			strParamName = astrRelation.Substring(1).Trim() : strPropName = String.Empty
 		Else
-			strPropName = astrRelation.Substring(1, iDot - 1).Trim()
-			strName = astrRelation.Substring(iDot + 1).Trim()
+			strParamName = astrRelation.Substring(1, iDot - 1).Trim()
+			strPropName = astrRelation.Substring(iDot + 1).Trim()
 		End If
 		Dim bIsDefault As Boolean = True
-		Dim pCreator As CreatorDelegate = GetCreator(strName, m_gPropTable, bIsDefault)
+		Dim pCreator As CreatorDelegate = GetCreator(strPropName, m_gPropTable, bIsDefault)
 
 		Dim aDepend As CProcessDepend = CInvalidDepend.Exemplar
 
@@ -822,13 +819,13 @@ Public Class CTrovisDependParser
 		Dim aParameterSave As CParameter = m_Parameter
 		m_Context.PushSource(m_ParamTable, astrProperty, m_Parameter)
 		Try
-			Dim aParameter As CParameter = GetParameter(m_Block, strPropName)
+			Dim aParameter As CParameter = GetParameter(m_Block, strParamName)
 			If (aParameter Is Nothing) Then
 				aDepend = CInvalidDepend.Exemplar
 				Exit Try
 			End If
 			m_Parameter = aParameter
-			aDepend = pCreator(Me, New String() {strName}, aParameter, astrProperty, Nothing)
+			aDepend = pCreator(Me, New String() {strPropName}, aParameter, astrProperty, Nothing)
 		Catch ex As Exception
 			m_Context.TraceException(ex)
 		End Try
@@ -921,7 +918,6 @@ Public Class CTrovisDependParser
 			ByVal astrClass As String, ByVal astrEdit As String, _
 			ByVal astrConvert As String, ByVal astrDependence As String, _
 			ByRef aEditDepend As CProcessDepend, ByRef aConvDepend As CProcessDepend) As Boolean
-		Dim rAbsoluteTol As Double = 0
 		' Empty edit and empty dependence give an empty constant; empty edit with a dependence
 		' parses the dependence as the edit.
 		If (astrEdit = String.Empty) Then
@@ -937,7 +933,7 @@ Public Class CTrovisDependParser
 				Dim strError As String = String.Format("invalid format string defined (see edit column)")
 				m_Context.TraceWarning(aParam, astrClass, strError)
 			Else
-				rAbsoluteTol = CTrovisParameterTable.ParseValuePrecision(astrEdit, strEdit)
+				CTrovisParameterTable.ParseValuePrecision(astrEdit, strEdit)
 			End If
 			aEditDepend = New CConstDepend(strEdit)
 		End If
@@ -990,7 +986,7 @@ Public Class CTrovisDependParser
 		' The dependence column holds the label table name and the conversion holds the column
 		' pair.
 		Dim aConversion As CProcessDepend = ParseProperty(astrProperty, astrDependence)
-		Dim aEdit As CProcessDepend = (ParseProperty(astrProperty, astrConversion))
+		Dim aEdit As CProcessDepend = ParseProperty(astrProperty, astrConversion)
 		Dim aListClass As CParamListClass = Nothing
 		' When both are constant the list is built now; otherwise it is resolved at evaluation
 		' time from the shared dependence tables.
@@ -1194,8 +1190,7 @@ Public Class CTrovisDependParser
 			' The results are discarded; each call is kept because it caches that row's label
 			' table under its name for later list lookups.
 			For i As Integer = 0 To aColumnTable.RowCount - 1
-				Dim aLabelDependTable As CTrovisDependTable = _
-					CreateLabelTable(aColumnTable.GetItemString(i, astrColumn), astrProperty)
+				CreateLabelTable(aColumnTable.GetItemString(i, astrColumn), astrProperty)
 			Next
 		End If
 
@@ -1435,7 +1430,7 @@ Public Class CTrovisDependParser
 		Dim astrProperties As String() = m_ParamTable.Properties
 		' One row per tag of the block and one column per property of the parameter table.
 		Dim aDependTable As New CTrovisDependTable() : aDependTable.Create(m_Block.Tags.Count, astrProperties)
-		Dim aParameter As CParameter, aProcessDepend As CProcessDepend, iParam As Integer = 0
+		Dim aProcessDepend As CProcessDepend
 		Try
 			m_Context.StartSubParse(aBlock.Name)
 			For i As Integer = 0 To aDependTable.RowCount - 1
@@ -1463,8 +1458,7 @@ Public Class CTrovisDependParser
 		If Not aSeparatorsTable.Open(Me.Database) Then
 			Return Nothing
 		End If
-		Dim aDependTable As CTrovisDependTable = ParseTable(aSeparatorsTable, String.Empty, False)
-		Return aDependTable
+		Return ParseTable(aSeparatorsTable, String.Empty, False)
 	End Function
 
 	Public Function Create( _
