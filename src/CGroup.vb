@@ -77,7 +77,7 @@ Public MustInherit Class CGroup
     ''' <returns>True, if state is set, else false.</returns>
     Private Function IsStateSet(ByVal astrState As String) As Boolean
 
-        Dim lstrStates As String = CStr(Me.GetPropertyString("State"))
+        Dim lstrStates As String = Me.GetPropertyString("State")
         ' "#NDEF#" marks an undefined value, the same marker GetPersistentValue returns, and
         ' it counts as no states set.
         If lstrStates = "#NDEF#" Then
@@ -306,7 +306,7 @@ Public MustInherit Class CGroup
             For i As Integer = 0 To m_Items.Count - 1
                 lGroupItem = CType(m_Items(i), CGroupItem)
                 If (lGroupItem.Name = astrName) AndAlso (lGroupItem.Type = "_PARAMETER") Then
-                    Return CType(lGroupItem, CGroupItem)
+                    Return lGroupItem
                 End If
             Next
 
@@ -563,8 +563,7 @@ Public MustInherit Class CGroup
 
         For i As Integer = 0 To aSortedParamList.Count - 1
             Dim lProcessTag As CProcessTag = CType(aSortedParamList.GetByIndex(i), CProcessTag)
-            Dim lTransId As IProcessTransId = lProcessTag.TransId
-            If lTransId.IsValid Then
+            If lProcessTag.TransId.IsValid Then
                 lParamList.Add(lProcessTag)
 
             End If
@@ -619,8 +618,7 @@ Public MustInherit Class CGroup
                 End If
 
                 Dim lParam As CParameter = CType(lLoadOrder.GetByIndex(i), CParameter)
-                Dim lstate As Boolean = lParam.IsStateSet(astrStates)
-                If lstate Then
+                If lParam.IsStateSet(astrStates) Then
                     ' The same parameter may sit under different keys in different groups. It
                     ' is added only once, under the first key met in tree order.
                     If Not aSortedParamList.ContainsValue(lParam) Then
@@ -909,7 +907,7 @@ Public MustInherit Class CGroup
             Next
 
             ' init properties
-            Dim lKey As String = CStr(Me.GetPropertyString("Item ID"))
+            Dim lKey As String = Me.GetPropertyString("Item ID")
             ' Groups whose "Item ID" property resolves to the same key share one
             ' CViewProperties instance. The first group with a key creates the instance and
             ' stores it in aViewProperties for the others.
@@ -991,8 +989,7 @@ Public MustInherit Class CGroup
     ''' <param name="astrPropName">Name of property.</param>
     ''' <returns>Resolved depend value.</returns>
     Public Function GetPropertyString(ByVal astrPropName As String) As String
-        Dim lvalue As CProcessValue = Me.GetPropertyValue(astrPropName)
-        Return lvalue.ToString
+        Return Me.GetPropertyValue(astrPropName).ToString
     End Function
 
     Public Function IsVisible(ByVal anUserLevel As Integer) As Boolean
@@ -1365,17 +1362,17 @@ Public MustInherit Class CGroup
     End Function
 
     Public Sub ResponseLoad(ByVal anDirection As eTransDirection, ByVal abChilds As Boolean)
-        Dim lstrPreFunc As String = String.Empty
+        Dim lstrPostFunc As String = String.Empty
         If anDirection = eTransDirection.otUpload Then
-            lstrPreFunc = "PostRead"
+            lstrPostFunc = "PostRead"
         ElseIf anDirection = eTransDirection.otDownload Then
-            lstrPreFunc = "PostWrite"
+            lstrPostFunc = "PostWrite"
         End If
 
         Dim llCalled As Boolean = False
         ' The result of PostRead and PostWrite is ignored, and children get their
         ' post-function even if it fails here.
-        ExecuteBoolAction(lstrPreFunc, CCallContext.eAction.aaUnkown, llCalled)
+        ExecuteBoolAction(lstrPostFunc, CCallContext.eAction.aaUnkown, llCalled)
 
         If Not abChilds Then
             Return
@@ -1402,7 +1399,7 @@ Public MustInherit Class CGroup
 
     Public ReadOnly Property Name() As String
         Get
-            Return CStr(GetPropertyString("Name"))
+            Return GetPropertyString("Name")
         End Get
     End Property
 
@@ -1410,13 +1407,11 @@ Public MustInherit Class CGroup
     ''' An unknown key or a non-parameter item gives Nothing.
     ''' </summary>
     Public Function IGIAGetParameter(ByVal astrKey As String) As CParameter Implements IGroupItemAccessor.GetParameter
-        Dim lGroupItem As CGroupItem = Me.GetItem(astrKey)
-        Return Me.GetParameter(lGroupItem)
+        Return Me.GetParameter(Me.GetItem(astrKey))
     End Function
 
     Public Function IGIAGetSeparator(ByVal astrKey As String) As CSeparator Implements IGroupItemAccessor.GetSeparator
-        Dim lGroupItem As CGroupItem = Me.GetItem(astrKey)
-        Return Me.GetSeparator(lGroupItem)
+        Return Me.GetSeparator(Me.GetItem(astrKey))
     End Function
 
     Public Function GetViewProperties(ByVal astrKey As String) As IGroupItemProperties Implements IGroupItemAccessor.GetViewProperties

@@ -25,7 +25,7 @@ Public Class CGroupArgument
     Public Overrides Function Detach() As IFunctionNotify.ftEvent
         Dim evResult As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.ftNothing
         Dim dirProperties As CArgProperties = Nothing
-        Dim dirTreeProperties As CArgProperties = Nothing
+        Dim treeProperties As CArgProperties = Nothing
 
         If (Not m_DirectoryFlags.IsNull) Then
             dirProperties = m_DirectoryFlags
@@ -33,12 +33,12 @@ Public Class CGroupArgument
         End If
 
         If (Not m_TreeItemFlags.IsNull) Then
-            dirTreeProperties = m_TreeItemFlags
+            treeProperties = m_TreeItemFlags
             evResult = IFunctionNotify.ftEvent.ftArgState
         End If
 
         If (evResult = IFunctionNotify.ftEvent.ftArgState) Then
-            m_Group.SetArgProperties(dirProperties, dirTreeProperties, True)
+            m_Group.SetArgProperties(dirProperties, treeProperties, True)
         End If
 
         Return evResult

@@ -113,8 +113,7 @@ Public MustInherit Class CParameter
             If ClassDepend Is CInvalidDepend.Exemplar Then
                 Return Nothing
             End If
-            Dim apClass As CParameterClass = CParameterClass.TryCast(ClassDepend)
-            Return apClass
+            Return CParameterClass.TryCast(ClassDepend)
         End Get
     End Property
     Protected ReadOnly Property IsControl() As Boolean
@@ -127,12 +126,11 @@ Public MustInherit Class CParameter
         End Get
     End Property
     Protected Function GetExternalControlDepend() As CFunctionDepend
-        Dim DependRecord As CParameterClass = ParameterClass
-        Dim DependAction As New CDependAction(DependRecord, "PARAMCLASS", Name)
+        Dim apClass As CParameterClass = ParameterClass
+        Dim DependAction As New CDependAction(apClass, "PARAMCLASS", Name)
         If Not DependAction.IsExecutable(TypeCode.Object) Then
             Return Nothing
         End If
-        Dim bCalled As Boolean = False
         Return DependAction.FunctionDepend
     End Function
     Protected Property ProtectedByEdit() As Boolean
@@ -177,8 +175,7 @@ Public MustInherit Class CParameter
         Return GetPropertyValue(astrPropName, DataType)
     End Function
     Public Function GetPropertyString(ByVal astrPropName As String) As String
-        Dim val As ProcessModel.CProcessValue = GetPropertyValue(astrPropName, TypeCode.String)
-        Return val.ToString
+        Return GetPropertyValue(astrPropName, TypeCode.String).ToString
     End Function
     Public Function GetClassDisplayValue(ByVal aValue As ProcessModel.CProcessValue) As String
         ' "#NDEF#" is the undefined marker, also checked by IsStateSet.

@@ -26,8 +26,7 @@ Public Class CSeparator
 		Return DependRecord.Value
 	End Function
 	Public Function GetPropertyString(ByVal astrPropName As String) As String
-		Dim val As ProcessModel.CProcessValue = GetPropertyValue(astrPropName)
-		Return val.ToString
+		Return GetPropertyValue(astrPropName).ToString
 	End Function
 	Public Overridable ReadOnly Property Name() As String
 		Get

@@ -353,7 +353,7 @@ Public Class CBlockParamList
         ' nParam is -1 when the block holds no such parameter, and is returned as the second
         ' element.
         Dim nParam As Integer = pParams.IndexOf(astrParamName)
-        If (nBlock = -1) Then
+        If (nParam = -1) Then
             ' the block was found, but the parameter was not resolved
             Return New Integer() {nBlock, -1}
         End If
@@ -519,17 +519,15 @@ Public Class CGroupProperties
     ' return true if the group is expanded, false othervise
     '
     Public Function IsExpanded(ByVal anUserLevel As Integer) As Boolean
-        Dim bExp As CTriState = Expanded(anUserLevel)
         ' NULL counts as expanded; only an explicit False collapses the group.
-        Return (Not bExp.IsFalse)
+        Return (Not Expanded(anUserLevel).IsFalse)
     End Function
 
     '*************************************************************************************
     ' return true if the group is printable, false othervise
     '
     Public Function IsPrintable(ByVal anUserLevel As Integer) As Boolean
-        Dim bExp As CTriState = Printable(anUserLevel)
-        Return (Not bExp.IsFalse)
+        Return (Not Printable(anUserLevel).IsFalse)
     End Function
 #End Region
 End Class
@@ -624,8 +622,7 @@ Public Class CGroupItemProperties
     ' return true if the group is printable, false othervise
     '
     Public Function IsPrintable(ByVal anUserLevel As Integer) As Boolean
-        Dim bExp As CTriState = Printable(anUserLevel)
-        Return (Not bExp.IsFalse)
+        Return (Not Printable(anUserLevel).IsFalse)
     End Function
 #End Region
 End Class
@@ -960,7 +957,7 @@ Public Class CUserLevelTable
             If (strLevel = String.Empty) Then
                 ' user not found?
                 CTraceLog.TraceError("User {0} not found in the level table", astrUser)
-                Return 0
+                Return OBSERVERLEVEL
             End If
 
             ' and convert the user level to a number.
@@ -970,7 +967,7 @@ Public Class CUserLevelTable
             CTraceLog.TraceError("Invalid user level {0} of user {1}", strLevel, astrUser)
         End Try
 
-        Return 0
+        Return OBSERVERLEVEL
     End Function
 
     ' retrieves the ID of the user level of a given user ID
@@ -982,7 +979,7 @@ Public Class CUserLevelTable
             If (strLevel = String.Empty) Then
                 ' user not found?
                 CTraceLog.TraceError("User id {0} not found in level table", aUserId)
-                Return 0
+                Return OBSERVERLEVEL
             End If
 
             ' and convert the user level to a number.
@@ -992,7 +989,7 @@ Public Class CUserLevelTable
             CTraceLog.TraceError("Invalid user level {0} of user id {1}", strLevel, aUserId)
         End Try
 
-        Return 0
+        Return OBSERVERLEVEL
     End Function
 
     ' checks whether a user can access a given parameter
