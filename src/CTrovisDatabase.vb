@@ -73,8 +73,8 @@ Public Class CTrovisDatabase
     ''' </summary>
     Public Function CreateMainBlock(ByVal aMainBlockDesc As CMainBlockDesc) As Boolean
         If ContainsTable(CMainParameterTable.MAINPARAMTABLE) Then Return True
-        Dim ctrMainParameter As New CMainParameterTable()
-        Return ctrMainParameter.Create(Me, aMainBlockDesc)
+        Dim aMainParameterTable As New CMainParameterTable()
+        Return aMainParameterTable.Create(Me, aMainBlockDesc)
     End Function
 
     ''' <summary>
@@ -199,8 +199,7 @@ Public Class CTrovisDatabase
     ''' Requires an open database.
     ''' </summary>
     Public Overrides Function ContainsTable(ByVal astrTableName As String) As Boolean
-        Dim aTable As CTurboDataTable = m_DataSet.getTable(astrTableName)
-        Return Not aTable Is Nothing
+        Return Not m_DataSet.getTable(astrTableName) Is Nothing
     End Function
 
     ''' <summary>

@@ -19,15 +19,15 @@ Public Class CTrovisDictionary
     ''' Application positions are shifted by the model row count. For example, with 120 model
     ''' rows, application row 5 becomes 125. Returns -1 if neither table has the key.
     ''' </summary>
-    Protected Overrides Function FindKey(ByVal szKey As String) As Integer
-        Dim nPos As Integer = m_ModelLangTable.FindKey(szKey)
+    Protected Overrides Function FindKey(ByVal astrKey As String) As Integer
+        Dim nPos As Integer = m_ModelLangTable.FindKey(astrKey)
         If nPos <> -1 Then
             Return nPos
         End If
         If m_AppLangTable Is Nothing Then
             Return nPos
         End If
-        nPos = m_AppLangTable.FindKey(szKey)
+        nPos = m_AppLangTable.FindKey(astrKey)
         If nPos <> -1 Then
             Return nPos + m_ModelLangTable.RowCount
         Else

@@ -64,21 +64,21 @@ Public Class CTrovisBlockDesc
             Dim JoinedTree As New CTrovisJoinedTreeTable
             JoinedTree.Open(m_Database)
 
-            Dim dsc As CSelectCondition = New CSelectEqual("From Table", "_DIRECTORY")
-            Dim ssAll As CTrovisTreeTable = JoinedTree.Select(dsc, String.Empty)
+            Dim aCondition As CSelectCondition = New CSelectEqual("From Table", "_DIRECTORY")
+            Dim aDirectories As CTrovisTreeTable = JoinedTree.Select(aCondition, String.Empty)
 
-            dsc = New CSelectEqual("From Table", "_PARAMETER")
-            Dim ssOnly As CTrovisTreeTable = JoinedTree.Select(dsc, String.Empty)
+            aCondition = New CSelectEqual("From Table", "_PARAMETER")
+            Dim aParameters As CTrovisTreeTable = JoinedTree.Select(aCondition, String.Empty)
 
             m_Aspects = New CDelimitList
             Dim n As Integer
             ' A directory row becomes an aspect only when at least one parameter row names it as
             ' Parent ID. Example: directories A and B with one parameter row under A give the
             ' aspect list {A}; B is skipped even if it has subdirectories.
-            For n = 0 To ssAll.RowCount - 1
-                dsc = New CSelectEqual("Parent ID", ssAll.GetID(n))
-                If ssOnly.Find(dsc) <> -1 Then
-                    m_Aspects.Add(ssAll.GetID(n))
+            For n = 0 To aDirectories.RowCount - 1
+                aCondition = New CSelectEqual("Parent ID", aDirectories.GetID(n))
+                If aParameters.Find(aCondition) <> -1 Then
+                    m_Aspects.Add(aDirectories.GetID(n))
                 End If
             Next n
 
@@ -187,16 +187,16 @@ Public Class CTrovisBlockData
     Public Overrides Function [Select](ByVal aBlockKey As CProcessKey) As Boolean
         If (m_DependTables Is Nothing) Then Return False
 
-        Dim dbDependee As CTrovisDependTable = Nothing
+        Dim aDependTable As CTrovisDependTable = Nothing
         Try
-            dbDependee = CType(m_DependTables(aBlockKey.Key), CTrovisDependTable)
+            aDependTable = CType(m_DependTables(aBlockKey.Key), CTrovisDependTable)
 
-            If (dbDependee Is Nothing) Then Return False
+            If (aDependTable Is Nothing) Then Return False
             If (m_ParamData Is Nothing) Then
                 m_ParamData = New CTrovisParamData
             End If
 
-            m_ParamData.SetDependTable(dbDependee)
+            m_ParamData.SetDependTable(aDependTable)
 
             ' copy the block name into the data object
             m_strBlockName = aBlockKey.Name
@@ -243,13 +243,13 @@ Public Class CTrovisAspectDesc
         Dim JoinedTree As New CTrovisJoinedTreeTable
         JoinedTree.Open(aDatabase)
 
-        Dim dsc As CSelectCondition = New CSelectEqual("From Table", "_PARAMETER")
-        Dim ssAll As CTrovisTreeTable = JoinedTree.Select(dsc, String.Empty)
+        Dim aCondition As CSelectCondition = New CSelectEqual("From Table", "_PARAMETER")
+        Dim aParameters As CTrovisTreeTable = JoinedTree.Select(aCondition, String.Empty)
 
-        dsc = New CSelectEqual("Parent ID", astrName)
+        aCondition = New CSelectEqual("Parent ID", astrName)
         ' Only parameter rows under this aspect are kept, ordered by SortID, so tag indices follow
         ' SortID order.
-        m_Params = ssAll.Select(dsc, "SortID")
+        m_Params = aParameters.Select(aCondition, "SortID")
 
     End Sub
 #End Region

@@ -513,9 +513,7 @@ Public Class CViewProperties
         ' so far.
         ReDim m_Properties(astrProperties.Length - 1)
         Dim nIndex As Integer
-        Dim astrProperty As String
         For nIndex = 0 To astrProperties.Length - 1
-            astrProperty = astrProperties(nIndex)
             ' Each property is created without an access class and with a Null state.
             m_Properties(nIndex) = New CViewProperty()
         Next nIndex
@@ -629,16 +627,16 @@ Public Class CTrovisParamDesc
     Public Overrides ReadOnly Property TagDataTypeStr() As String
         Get
             ' der Parameterformattyp z.B. String 8
-            Dim astrClass As String = m_ParamTable.GetClass(0)
+            Dim strClass As String = m_ParamTable.GetClass(0)
             ' Classes starting with "STRING", such as "STRING 8", and the class "ACTION" map
             ' to String. Classes starting with "BITLIST" map to Int64. Every other class,
             ' including an empty one, maps to Double. The comparisons are case-sensitive.
-            If astrClass.StartsWith("STRING") OrElse _
-               astrClass = "ACTION" Then
+            If strClass.StartsWith("STRING") OrElse _
+               strClass = "ACTION" Then
                 Return TypeCode.String.ToString()
             End If
 
-            If astrClass.StartsWith("BITLIST") Then
+            If strClass.StartsWith("BITLIST") Then
                 Return TypeCode.Int64.ToString()
             End If
 
@@ -916,9 +914,8 @@ Public Class CTrovisGroupTable
     '-------------------------------------
     Public Overrides Function GetGroupName(ByVal anIndex As Integer) As String
         ' The name is looked up in the directory table by the item ID of the group row.
-        Dim strGroupName As String = m_DirectoryTable.GetNameOfID( _
+        Return m_DirectoryTable.GetNameOfID( _
                                             m_TreeTable.GetItemID(anIndex))
-        Return strGroupName
     End Function
 
     '-------------------------------------
@@ -1040,7 +1037,7 @@ Public Class CTrovisGroupDesc
         ' check for the exsistence - is given optional in some revisions
         Dim bUpload As Boolean = aTable.ColExists(DTMUPLOADORDER)
         Dim bDownload As Boolean = aTable.ColExists(DTMDOWNLOADORDER)
-        Dim strResourceID As String
+        Dim strFormat As String
         ' if both not exists use id instead
         If Not bUpload And Not bDownload Then
             Return False
@@ -1049,17 +1046,17 @@ Public Class CTrovisGroupDesc
         ' When exactly one column exists, a warning is logged and ID is used for both
         ' directions, so an order column is never mixed with ID.
         If bUpload <> bDownload Then
-            Dim strNeeded As String = String.Empty
-            Dim strMessing As String = String.Empty
+            Dim strExisting As String = String.Empty
+            Dim strMissing As String = String.Empty
             If bUpload Then
-                strNeeded = DTMUPLOADORDER
-                strMessing = DTMDOWNLOADORDER
+                strExisting = DTMUPLOADORDER
+                strMissing = DTMDOWNLOADORDER
             Else
-                strNeeded = DTMDOWNLOADORDER
-                strMessing = DTMUPLOADORDER
+                strExisting = DTMDOWNLOADORDER
+                strMissing = DTMUPLOADORDER
             End If
-            strResourceID = "Column {0} exists, however not column {1}, uses {2} instead of {1}"
-            CTraceLog.TraceWarning(strResourceID, strNeeded, strMessing, "ID")
+            strFormat = "Column {0} exists, however not column {1}, uses {2} instead of {1}"
+            CTraceLog.TraceWarning(strFormat, strExisting, strMissing, "ID")
 
             Return False
         End If
@@ -1075,8 +1072,8 @@ Public Class CTrovisGroupDesc
             ' If either column is reported empty, ID is used for both directions.
             If Not bAllDefined Then
                 ' if the first row for a table flag or parameter is empty - take all in ID
-                strResourceID = "One or both of the columns {0}, {1} are empty, {2} column used instead."
-                CTraceLog.TraceWarning(strResourceID, DTMUPLOADORDER, DTMDOWNLOADORDER, "ID")
+                strFormat = "One or both of the columns {0}, {1} are empty, {2} column used instead."
+                CTraceLog.TraceWarning(strFormat, DTMUPLOADORDER, DTMDOWNLOADORDER, "ID")
 
                 Return False
             End If
