@@ -464,9 +464,8 @@ Public MustInherit Class CModelDatabase
   End Sub
 
   Public Overridable Function OpenLanguage(ByVal astrLanguageId As String) As Boolean
-    Dim oDescLanguage As CLanguageDesc = GetLanguageDesc()
     ' Unlike Open, this returns False when there is no language descriptor.
-    Return OpenLanguage(oDescLanguage, astrLanguageId)
+    Return OpenLanguage(GetLanguageDesc(), astrLanguageId)
   End Function
 
 End Class

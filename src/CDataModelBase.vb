@@ -222,7 +222,6 @@ Public Class CViewPropertyDepend
 		table.Create(strConds.Length, 1)
 		m_Property = astrProperty
 		ReDim m_bEnabled(strConds.Length - 1)
-		Dim nCount As Integer = 0
 		Dim nRow As Integer
 		For nRow = 0 To table.RowCount - 1
 			Dim strCond As String = strConds(nRow)
@@ -246,9 +245,6 @@ Public Class CViewPropertyDepend
 			End If
 			table.SetDepend(nRow, 0, depend)
 			m_bEnabled(nRow) = (strOperator = "+")
-			If depend IsNot CInvalidDepend.Exemplar Then
-				nCount += 1
-			End If
 		Next nRow
 		m_DependList = table
 		Return True
@@ -450,12 +446,12 @@ Public Class CTrovisDependTable
 		End If
 		Try
 			Dim result As CTriState = CTriState.FALSE
-			Dim nList As New ArrayList()
+			Dim aRows As New ArrayList()
 			Dim nRow As Integer
 			For nRow = 0 To RowCount - 1
 				result = aCondition.Execute(Me, nRow)
 				If result.IsTrue Then
-					nList.Add(nRow)
+					aRows.Add(nRow)
 				End If
 				' A null result from the condition ends the scan. Rows matched before it are still
 				' returned.
@@ -463,8 +459,7 @@ Public Class CTrovisDependTable
 					Exit For
 				End If
 			Next nRow
-			Dim depends As CTrovisDependTable = CreateFrom(nList)
-			Return depends
+			Return CreateFrom(aRows)
 		Catch ex As Exception
 			CTraceLog.TraceErrorException(ex)
 		End Try

@@ -6,8 +6,8 @@ Public Class CSDCTransId
 
 	Private m_strServerKey As String = String.Empty
 
-	Public Sub New(ByVal aCode As Integer)
-		MyBase.new(aCode)
+	Public Sub New(ByVal anMirrorId As Integer)
+		MyBase.new(anMirrorId)
 	End Sub
 	''' <summary>
 	''' Only the mirror id is taken over; the server key of the source starts empty.

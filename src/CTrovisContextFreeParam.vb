@@ -128,11 +128,11 @@ Public Class CMainParameterTable
             Return False
         End If
         Dim strParamName As String = aMainParamDesc.IDName
-        Dim strRenamedName As String = aMainParamDesc.Name
+        Dim strShortName As String = aMainParamDesc.Name
         ' The short name is looked up in the main table's "Type" column. The Name found there
         ' becomes the default value. A parameter reference is turned into a constant string
         ' and forces the type to STRING.
-        Dim nRowIndex As Integer = aMainTable.Find("Type", strRenamedName, 0)
+        Dim nRowIndex As Integer = aMainTable.Find("Type", strShortName, 0)
         Dim strName As String = String.Empty
         Dim strDefault As String = String.Empty
         Dim strDataType As String = aMainParamDesc.DataTypeStr
@@ -149,7 +149,7 @@ Public Class CMainParameterTable
         End If
         ' The row holds the full name as ID and the short name as Name. The data type goes
         ' into Class. Range, Edit, Conversion and State stay empty.
-        Dim astrParamDesc() As String = New String() {strParamName, strRenamedName, strDefault, String.Empty, strDataType, strName, String.Empty, String.Empty}
+        Dim astrParamDesc() As String = New String() {strParamName, strShortName, strDefault, String.Empty, strDataType, strName, String.Empty, String.Empty}
         aMainParameterTable.AddRow(astrParamDesc)
         Return True
     End Function
@@ -172,8 +172,8 @@ Public Class CMainParameterTable
     Public Function Create(ByVal aDatabase As CTrovisDatabase, ByVal aMainBlockDesc As CMainBlockDesc) As Boolean
         If aDatabase.ContainsTable(MAINPARAMTABLE) Then Return True
 
-        Dim ctrMain As New CTrovisMainTable()
-        If Not ctrMain.Open(aDatabase) Then Return False
+        Dim aMainTable As New CTrovisMainTable()
+        If Not aMainTable.Open(aDatabase) Then Return False
 
         Dim aMainParameterTable As CTrovisParameterTable = CreateMainParameterTable()
         If aMainParameterTable Is Nothing Then Return False
@@ -182,7 +182,7 @@ Public Class CMainParameterTable
         For nIndex = 0 To aMainBlockDesc.ParamCount - 1
             ' A Nothing descriptor makes AddMainParameter return False. That result is ignored
             ' and no row is added.
-            AddMainParameter(aMainBlockDesc.ParamDesc(nIndex), ctrMain, aMainParameterTable)
+            AddMainParameter(aMainBlockDesc.ParamDesc(nIndex), aMainTable, aMainParameterTable)
         Next
         aDatabase.AddTable(aMainParameterTable)
         Return True

@@ -320,12 +320,12 @@ Public Class CTrovisParameterTable
 		Return MyBase.GetItemString(anRow, EDIT)
 	End Function
 	Public Function GetFormat(ByVal anRow As Integer) As String
-		Dim strTemp As String
+		Dim strEdit As String
 
-		strTemp = MyBase.GetItemString(anRow, EDIT)
+		strEdit = MyBase.GetItemString(anRow, EDIT)
 		' Edit text counts as a format only when it starts with "%". Otherwise the result is
 		' an empty string, which IsEditFormat reads as no format.
-		Return If(strTemp.StartsWith(FORMATKEY), strTemp, String.Empty)
+		Return If(strEdit.StartsWith(FORMATKEY), strEdit, String.Empty)
 	End Function
 	Public Overloads Function IsListClass(ByVal anRow As Integer) As Boolean
 		Return IsListClass(MyBase.GetItemString(anRow, [CLASS]))
@@ -753,7 +753,7 @@ Public Class CTrovisJoinedTreeTable
 		Dim astrOutPutCols() As String
 		Dim aJoinedSelection As CDatabaseTable
 		Dim aSeparatorTable As CTrovisSeparatorTable
-		Dim nX As Integer
+		Dim nBlock As Integer
 		Dim aParamTable As CTrovisParameterTable
 		Dim aParamSelection As CTrovisTable
 
@@ -786,9 +786,9 @@ Public Class CTrovisJoinedTreeTable
 			' Each block's parameter table is joined against the same tree rows whose
 			' FROMTABLE is PARAMETER. If any block fails to open, the result is Nothing and
 			' nothing is cached.
-			For nX = 0 To astrBlocks.Length - 1
+			For nBlock = 0 To astrBlocks.Length - 1
 				aParamTable = New CTrovisParameterTable
-				If Not aParamTable.Open(aDatabase, astrBlocks(nX)) Then Return Nothing
+				If Not aParamTable.Open(aDatabase, astrBlocks(nBlock)) Then Return Nothing
 				aParameterSelectCond = New CSelectEqual(FROMTABLE, PARAMETER)
 				aParamSelection = aTreeTable.Select(aParameterSelectCond, String.Empty)
 				astrOutPutCols = New String(0) {NAME}

@@ -6,10 +6,9 @@ Implements IWorkProgress
 Public Const IDLE As Integer = -1
 
     ''' <summary>
-    ''' Starts at -1, the same value as IDLE, so a new instance reads as idle until progress is
-    ''' first set.
+    ''' Starts at IDLE, so a new instance reads as idle until progress is first set.
     ''' </summary>
-    Private m_Progress As Integer = -1
+    Private m_Progress As Integer = IDLE
     Private m_Phase As Integer = -1
 Private m_strKey As String = String.Empty
 Public Sub New()

@@ -29,8 +29,7 @@ Public Class CParamValueDepend : Inherits CProcessValueDepend : Implements IPriv
 	End Property
 
 	Public Overridable Sub SetEnabled(ByVal astrProperty As String, ByVal abValue As Boolean) Implements IViewProperty.SetEnabled
-		Dim DepProp As CParameter = CType(m_ProcessTag, CParameter)
-		DepProp.SetEnabled(astrProperty, abValue)
+		CType(m_ProcessTag, CParameter).SetEnabled(astrProperty, abValue)
 	End Sub
 
 	Public ReadOnly Property Parameters() As CParameter() Implements IPrivateFunctionArg.Parameters
@@ -142,8 +141,7 @@ Public Class CParamStringClass : Inherits CParameterClass
 		If DoIfConversionFunction(m_ProcessTag.Value, True, Result) IsNot Nothing Then
 			Result = m_ProcessTag.Value
 		End If
-		Dim strValue As String = Result.ToPrecisionString
-		Return New CProcessValue(strValue, TypeCode.String)
+		Return New CProcessValue(Result.ToPrecisionString, TypeCode.String)
 	End Function
 
 	Protected Overrides ReadOnly Property ClassName() As String
@@ -161,9 +159,9 @@ Public Class CParamStringClass : Inherits CParameterClass
 	End Function
 
 	Public Overrides Function Parse(ByVal astrValue As String, ByVal aParameter As CParameter) As CProcessValue
-		Dim RawValue As CProcessValue = New CProcessValue(astrValue, TypeCode.String)
+		Dim StringValue As CProcessValue = New CProcessValue(astrValue, TypeCode.String)
 		Dim Result As CProcessValue = CProcessValue.Empty
-		If DoIfConversionFunction(RawValue, False, Result) Is Nothing Then
+		If DoIfConversionFunction(StringValue, False, Result) Is Nothing Then
 			Return Result
 		End If
 		Return MyBase.Parse(astrValue, aParameter)
@@ -213,8 +211,7 @@ Public Class CParamRangeDepend : Inherits CProcessTagDepend
 			Range = CProcessRange.TryParse(astrRange, aParam.DataType)
 		End If
 		If Range IsNot Nothing AndAlso Not Range.IsEmpty Then
-			Dim strRange As String = Range.ToString
-			m_MinDepend = New CConstValueDepend(strRange)
+			m_MinDepend = New CConstValueDepend(Range.ToString)
 			m_MaxDepend = Nothing
 			m_MinDepend.AddControlDepend(Me)
 			Return True
@@ -243,8 +240,7 @@ Public Class CParamRangeDepend : Inherits CProcessTagDepend
 
 	Public ReadOnly Property Range() As CProcessRange
 		Get
-			Dim Depend As CProcessDepend = Resolve(Me)
-			Return CProcessRange.Parse(Depend.ValueIfString, m_ProcessTag.DataType)
+			Return CProcessRange.Parse(Resolve(Me).ValueIfString, m_ProcessTag.DataType)
 		End Get
 	End Property
 
@@ -297,8 +293,7 @@ Public Class CParamRangeLimDepend : Inherits CProcessDepend : Implements IPrivat
 
 	Public ReadOnly Property FuncArgument() As IFunctionArgumentEx Implements IPrivateFunctionArg.FuncArgument
 		Get
-			Dim Value As CProcessValue = GetValue()
-			Return New CValueArgument(Value)
+			Return New CValueArgument(GetValue())
 		End Get
 	End Property
 
