@@ -54,7 +54,6 @@ End Function
 Private Function Serialize(ByVal aDependList As CProcessDependTable, ByVal aArgList As ArrayList) As Boolean
     ' No table means no arguments, which counts as success.
     If aDependList Is Nothing Then Return True
-    Dim nInvalidArgs As Integer = 0
     For nRow As Integer = 0 To aDependList.RowCount - 1
         ' Only column 0 holds arguments.
         Dim aDepend As CProcessDepend = aDependList.GetDepend(nRow, 0)

@@ -22,14 +22,14 @@ Public Class CGlobalValidate
 
         Dim depend As CProcessDepend = m_Depend.Resolve(Nothing)
         If (depend IsNot CInvalidDepend.Exemplar) Then
-            Dim deppend As CDependAction = New _
+            Dim dependAction As CDependAction = New _
                 CDependAction(CFunctionDepend.TryCast(depend), action)
 
-            If (deppend.IsExecutable(New TypeCode() {TypeCode.Boolean})) Then
+            If (dependAction.IsExecutable(New TypeCode() {TypeCode.Boolean})) Then
                 Dim bCalled As Boolean = False
 
                 ' Neither the returned value nor bCalled is read afterwards.
-                deppend.ExecuteBool(bCalled)
+                dependAction.ExecuteBool(bCalled)
             End If
         End If
 

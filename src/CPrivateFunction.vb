@@ -15,7 +15,7 @@ Public Class CPrivateFunction
 	Private m_strModulName As String = String.Empty
 	Private m_strName As String = String.Empty
 	Private m_Exists As Boolean = False
-	Private m_ReturnType As TypeCode = 0
+	Private m_ReturnType As TypeCode = TypeCode.Empty
 
 	Private m_EventLog As IEventLog = Nothing
 
@@ -31,8 +31,7 @@ Public Class CPrivateFunction
 	End Sub
 
 	Private Function GetAssemblyString(ByVal astrAssemblyString As String) As String
-		Dim strTmp As String = astrAssemblyString
-		Dim strAss() As String = strTmp.Split(","c)
+		Dim strAss() As String = astrAssemblyString.Split(","c)
 		If strAss.Length < 1 Then Return String.Empty
 		' Only a four-part name is checked. The three parts after the first must start with
 		' Version, Culture and PublicKeyToken, in any order and each once. Names with any
@@ -69,8 +68,7 @@ Public Class CPrivateFunction
 	''' characters in the first part force a load by name.
 	''' </summary>
 	Private Function CheckLoadFromMethode(ByVal astrAssemblyString As String) As Boolean
-		Dim strTmp As String = astrAssemblyString
-		Dim strAss() As String = strTmp.Split(","c)
+		Dim strAss() As String = astrAssemblyString.Split(","c)
 		Dim strPrimary As String = strAss(0)
 		If strPrimary.IndexOfAny(IO.Path.InvalidPathChars) <> -1 Then Return False
 		Dim Loader As New CRemoteLoader(m_EventLog)
@@ -123,7 +121,7 @@ Public Class CPrivateFunction
 			ByVal aReturnTypes As TypeCode(), ByRef anNotifyEvent As IFunctionNotify.ftEvent) As CProcessValue
 		If Not m_Exists Then Return CProcessValue.Empty
 		Dim Args As IFunctionArgumentEx() = AttachArgs(aFuncArgs, aEnvironment)
-		Dim Result As CProcessValue = Execute(CType(Args, IFunctionArgument()), aEnvironment, aReturnTypes)
+		Dim Result As CProcessValue = Execute(Args, aEnvironment, aReturnTypes)
 		' On an empty result the detach step is skipped and DetachArgs never receives a
 		' Nothing array. The event is overwritten here, whereas Update ORs into it.
 		If Result Is CProcessValue.Empty Then Return CProcessValue.Empty
@@ -131,7 +129,7 @@ Public Class CPrivateFunction
 		Return Result
 	End Function
 
-	Public Delegate Sub PrivFuncDelegate(ByVal aParameters As IFunctionArgument(), ByVal astrFileName As IAppEnvironment)
+	Public Delegate Sub PrivFuncDelegate(ByVal aParameters As IFunctionArgument(), ByVal aEnvironment As IAppEnvironment)
 
 	''' <summary>
 	''' A Nothing input gives an empty array. The first argument without a FuncArgument makes
@@ -227,7 +225,7 @@ Public Class CPrivateFunction
 			) As Integer
 		m_strModulName = astrModulName
 		m_strName = astrName
-		m_ReturnType = 0
+		m_ReturnType = TypeCode.Empty
 		m_Exists = False
 		Dim strAssemblyString As String = GetAssemblyString(m_strModulName)
 		If strAssemblyString = String.Empty Then Return -1
@@ -241,12 +239,11 @@ Public Class CPrivateFunction
 			Asembly = Loader.LoadAssembly(strAssemblyString)
 		End If
 		If Asembly Is Nothing Then Return -1
-		Dim FctReturnType As TypeCode = 0
+		Dim FctReturnType As TypeCode = TypeCode.Empty
 		If Not Loader.GetMethodeReturnType(Asembly, m_strName, FctReturnType) Then Return -1
 		m_Exists = (FctReturnType = aReturnType)
 		m_ReturnType = FctReturnType
 		If Not m_Exists Then Return 0
-		aReturnType = FctReturnType
 		Return 1
 	End Function
 
@@ -255,7 +252,7 @@ Public Class CPrivateFunction
 			ByVal aReturnType As TypeCode) As Boolean
 		Dim fctTbl As New CTrovisFunctionTable
 		If Not fctTbl.Open(aParser.Database) Then Return False
-		Dim nRow As Integer = CType(fctTbl, CTrovisTable).Find("ID", astrFuncId.Trim, 0)
+		Dim nRow As Integer = fctTbl.Find("ID", astrFuncId.Trim, 0)
 		If nRow = -1 Then Return False
 		Dim strName As String = fctTbl.GetName(nRow)
 		Dim strFileName As String = fctTbl.GetFileName(nRow)

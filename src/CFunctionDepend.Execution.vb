@@ -66,12 +66,12 @@ Partial Public Class CFunctionDepend
     '**  Methode     : CallFunction
     '**************************************************************************
     Protected Function CallFunction(ByVal apFunction As CPrivateFunction.PrivFuncDelegate, ByVal astrClient As String) As Boolean
-        Dim aParameter() As IPrivateFunctionArg = Nothing
-        If Not Serialize(m_ArgDepend, CType(Nothing, IPrivateFunctionArg()), aParameter) Then Return False
+        Dim aFuncArgs() As IPrivateFunctionArg = Nothing
+        If Not Serialize(m_ArgDepend, Nothing, aFuncArgs) Then Return False
         Dim nFuncEvent As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.ftNothing
         ' The client is registered before the update runs, even if the update then fails.
         m_GlobalData.ParamHistory.Register(astrClient)
-        CallFunction = CPrivateFunction.Update(apFunction, aParameter, Environment, nFuncEvent)
+        CallFunction = CPrivateFunction.Update(apFunction, aFuncArgs, Environment, nFuncEvent)
         If nFuncEvent <> IFunctionNotify.ftEvent.ftNothing Then _
             m_FuncNotify.Notify(nFuncEvent)
     End Function
@@ -131,7 +131,7 @@ Partial Public Class CFunctionDepend
     Public Overrides ReadOnly Property Parameters() As CParameter()
         Get
             Dim aFuncArgs() As IPrivateFunctionArg = Nothing
-            If Not Serialize(m_ArgDepend, CType(Nothing, IPrivateFunctionArg()), aFuncArgs) Then Return Nothing
+            If Not Serialize(m_ArgDepend, Nothing, aFuncArgs) Then Return Nothing
             If aFuncArgs Is Nothing Then Return Nothing
             Dim aParamList As New ArrayList
             For nArg As Integer = 0 To aFuncArgs.Length - 1
